@@ -1,0 +1,26 @@
+Imports System.Data.SqlClient
+Partial Public Class Transferencias
+
+    Public Function CargarRemisionesAcopio(ByVal codAcopio As Long) As SqlDataReader
+        ser.Abrir(sqlc)
+        cmd.Connection = sqlc
+
+        Try
+            sql = " SELECT TR.CODTRANSFERENCIA " & vbCrLf & _
+                  " FROM TRANFERENCIA TR " & vbCrLf & _
+                  " WHERE TR.CODACOPIO = @codAcopio "
+            cmd.CommandText = sql
+            ' cmd is a shared field, so earlier parameters must be cleared; adding @codAcopio
+            ' twice would fail.
+            cmd.Parameters.Clear()
+            cmd.Parameters.AddWithValue("@codAcopio", codAcopio)
+            dr = cmd.ExecuteReader
+        Catch ex As Exception
+            MsgBox(ex.ToString)
+        Finally
+        End Try
+        ' After an error, dr is not reassigned and returns its previous value: Nothing or an
+        ' earlier reader.
+        Return dr
+    End Function
+End Class
