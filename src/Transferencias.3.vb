@@ -292,7 +292,7 @@ Partial Public Class Transferencias
                 sql = sql & ""
                 cmd.Parameters.Clear()
                 cmd.Parameters.AddWithValue("@pCodProducto", dettarjeta.Rows(i).Item("CodProducto"))
-                cmd.Parameters.AddWithValue("@pRango1", vbCrLf & dettarjeta.Rows(i).Item("DesdeCodigo"))
+                cmd.Parameters.AddWithValue("@pRango1", "" & dettarjeta.Rows(i).Item("DesdeCodigo"))
                 cmd.Parameters.AddWithValue("@pRango2", dettarjeta.Rows(i).Item("HastaCodigo"))
                 cmd.Parameters.AddWithValue("@pCantidad", dettarjeta.Rows(i).Item("Cantidad"))
                 cmd.CommandText = sql

@@ -28,7 +28,7 @@ Partial Public Class Transferencias
                     " INNER JOIN PRODUCTOS P ON VD.CODPRODUCTO = P.CODPRODUCTO " & vbCrLf & _
                     " INNER JOIN TIPOCOMPROBANTE C ON V.CODCOMPROBANTE = C.CODCOMPROBANTE " & vbCrLf & _
                     " INNER JOIN TRANFERENCIA TR ON TR.CODSUCURSAL = VD.CODSUCURSAL " & vbCrLf & _
-                    " WHERE V.CODEMPRESA = 1 AND V.ESTADO = 0 AND V.CODTRANSFERENCIA IS NULL " & vbCrLf & _
+                    " WHERE V.CODEMPRESA = " & CodEmpresa & " AND V.ESTADO = 0 AND V.CODTRANSFERENCIA IS NULL " & vbCrLf & _
                     " AND VD.CODSUCURSAL = " & DepositoVendedor & " " & vbCrLf & _
                     " AND P.CODIGOBARRA = 'CASH'" & "AND V.CODSUCURSAL = " & Sucursal & " " & condicion & "  " & vbCrLf & _
                     " GROUP BY V.CODVENTA)"

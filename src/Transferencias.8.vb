@@ -45,7 +45,6 @@ Partial Public Class Transferencias
                     & " INNER JOIN TRANSFERENCIASUBDETALLE SB ON T.CODEQUIPO = SB.CODEQUIPO " & vbCrLf _
                     & " WHERE SB.CODTRANSFERENCIA = " & Codtransferencia & " " & vbCrLf _
                     & " AND T.CODPRODUCTO = " & codproducto & " " & vbCrLf _
-                    & " AND T.ESTADO = 0 " & vbCrLf _
                     & " ORDER BY ORDEN "
 
             End If
