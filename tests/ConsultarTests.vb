@@ -99,8 +99,8 @@ Public Class ConsultarTests
         Ejecutar("UPDATE TPYSTOCK SET ESTADO = 1 WHERE NUMPTY = '1002'" & vbCrLf & "UPDATE TPYSTOCK SET CODSUCURSAL = 2 WHERE NUMPTY = '1003'")
 
         Assert.Equal(New Object() {"1001", "1004"}, Filas(t.CargarTarjetas(20, "1001", "1004", 1, 0)).Rows.Cast(Of DataRow).Select(Function(f) f("NUMTPY")).OrderBy(Function(n) n).ToArray())
-        Assert.Equal(2L, Filas(t.CargarTarjetas(20, "1001", "1004", 1, 1)).Rows(0)("CANTIDAD"))
-        Assert.Equal(3L, Filas(t.CargarTarjetasValidadas(20, "1001", "1005", 1)).Rows(0)("CANTIDAD"))
+        Assert.Equal(2L, CLng(Filas(t.CargarTarjetas(20, "1001", "1004", 1, 1)).Rows(0)("CANTIDAD")))
+        Assert.Equal(3L, CLng(Filas(t.CargarTarjetasValidadas(20, "1001", "1005", 1)).Rows(0)("CANTIDAD")))
     End Sub
 
     <Fact>
@@ -122,7 +122,7 @@ Public Class ConsultarTests
         Assert.Equal(New Object() {80000D, 8000D}, New Object() {CDec(giro("CANTIDADTOTAL")), CDec(giro("CANTIDAD"))})
 
         Assert.True(t.ActualizarCodigo(11, "", 9, 3, 2))
-        Assert.Equal(2L, Valor("SELECT COUNT(*) FROM VENTAS WHERE CODTRANSFERENCIA = 9"))
+        Assert.Equal(2L, CLng(Valor("SELECT COUNT(*) FROM VENTAS WHERE CODTRANSFERENCIA = 9")))
 
         Dim giros As DataTable = Filas(t.RecuperarGiros(1, 1, "01/12/2026", "31/12/2026", 5))
         Assert.Equal(New Object() {9D, "9", 8000D}, New Object() {giros.Rows(0)("CODTRANSFERENCIAS"), giros.Rows(0)("NUMTRANSFERENCIA"), CDec(giros.Rows(0)("CANTIDAD"))})
@@ -157,7 +157,7 @@ Public Class ConsultarTests
                      New Object() {remision("CODIGO"), CDec(remision("CANTIDAD")), remision("CLIENTE"), remision("NUMVENDEDORORDEN"), remision("DESSUCURSALPRODUCTO"),
                                    remision("FECHAPEDIDO"), remision("EMBALAJE"), remision("PROVEEDOR"), remision("DESCHOFER"), CDec(remision("CANPEDIDOS"))})
 
-        Assert.Equal(21D, Filas(t.CargarRemisionesAcopio(4)).Rows.Cast(Of DataRow).Single()("CODTRANSFERENCIA"))
+        Assert.Equal(21D, CDec(Filas(t.CargarRemisionesAcopio(4)).Rows.Cast(Of DataRow).Single()("CODTRANSFERENCIA")))
     End Sub
 
     <Fact>
@@ -172,6 +172,6 @@ Public Class ConsultarTests
         ' A row that SQL Server refuses undoes the rows before it; the message box then throws.
         pedidos.Rows(1)("Estado") = "X"
         Assert.ThrowsAny(Of Exception)(Function() t.Insertar_No_Cubiertos(pedidos))
-        Assert.Equal(2L, Valor("SELECT COUNT(*) FROM PEDIDONOCUBIERTO"))
+        Assert.Equal(2L, CLng(Valor("SELECT COUNT(*) FROM PEDIDONOCUBIERTO")))
     End Sub
 End Class

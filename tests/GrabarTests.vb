@@ -20,7 +20,7 @@ Public Class GrabarTests
         Assert.Equal("122", cabecera("NUMTRANSFERENCIA"))
         Assert.Equal("15/12/2026", cabecera("FECHA"))
         Assert.Equal(New Object() {1D, 2D, 0D, 0D, "REF"}, New Object() {cabecera("CODSUCURSAL"), cabecera("SUCURSALDESTINO"), cabecera("ESTADO"), cabecera("ASR"), cabecera("REFERENCIA")})
-        Assert.Equal(122D, Valor("SELECT ULTIMO FROM DETPC WHERE IP = 'PC1'"))
+        Assert.Equal(122D, CDec(Valor("SELECT ULTIMO FROM DETPC WHERE IP = 'PC1'")))
 
         Dim lineas As DataTable = Tabla("SELECT CODPRODUCTO, CANTIDADTRANFERENCIA, COSTOULTIMO, COSTOPROMEDIO FROM TRANSFERENCIASDETALLE WHERE CODTRANSFERENCIA = 3 ORDER BY LINEANUMERO")
         Assert.Equal(4, lineas.Rows.Count)
@@ -30,11 +30,11 @@ Public Class GrabarTests
         ' negative at the origin.
         Assert.Equal(New Decimal() {88, 17, 2, 3, -1, 1}, New Decimal() {Stock(10, 1), Stock(10, 2), Stock(20, 1), Stock(20, 2), Stock(30, 1), Stock(30, 2)})
 
-        Assert.Equal(3L, Valor("SELECT COUNT(*) FROM TPYSTOCK WHERE CODSUCURSAL = 2 AND CODTRANSFERENCIA = 3"))
-        Assert.Equal(1D, Valor("SELECT CODSUCURSAL FROM TPYSTOCK WHERE NUMPTY = '1004'"))
-        Assert.Equal(2D, Valor("SELECT CODSUCURSAL FROM EQUIPOSSTOCK WHERE CODEQUIPO = 1 AND CODTRANSFERENCIA = 3"))
-        Assert.Equal(2D, Valor("SELECT CODSUCURSAL FROM SIMCCARDSTOCK WHERE CODSIMCARD = 1 AND CODTRANSFERENCIA = 3"))
-        Assert.Equal(5L, Valor("SELECT COUNT(*) FROM TRANSFERENCIASUBDETALLE WHERE CODTRANSFERENCIA = 3"))
+        Assert.Equal(3L, CLng(Valor("SELECT COUNT(*) FROM TPYSTOCK WHERE CODSUCURSAL = 2 AND CODTRANSFERENCIA = 3")))
+        Assert.Equal(1D, CDec(Valor("SELECT CODSUCURSAL FROM TPYSTOCK WHERE NUMPTY = '1004'")))
+        Assert.Equal(2D, CDec(Valor("SELECT CODSUCURSAL FROM EQUIPOSSTOCK WHERE CODEQUIPO = 1 AND CODTRANSFERENCIA = 3")))
+        Assert.Equal(2D, CDec(Valor("SELECT CODSUCURSAL FROM SIMCCARDSTOCK WHERE CODSIMCARD = 1 AND CODTRANSFERENCIA = 3")))
+        Assert.Equal(5L, CLng(Valor("SELECT COUNT(*) FROM TRANSFERENCIASUBDETALLE WHERE CODTRANSFERENCIA = 3")))
         Assert.Equal(New Object() {"1001", "1003", 3D}, Tabla("SELECT RANGO1, RANGO2, CANTIDAD FROM TRANSFERENCIASDETALLERANGOS WHERE CODTRANSFERENCIA = 3").Rows(0).ItemArray)
 
         Dim auditoria As DataTable = Tabla("SELECT SUCURSAL, COMPROBANTE, NUMERO, MONEDA, DESCRIPCION, INSERTO FROM AUDITORIA")
@@ -52,7 +52,7 @@ Public Class GrabarTests
         Assert.Equal(New Object() {"2", DBNull.Value}, Tabla("SELECT NUMTRANSFERENCIA, CODCLIENTE FROM TRANFERENCIA WHERE CODTRANSFERENCIA = " & sinCliente).Rows(0).ItemArray)
         Assert.Equal("1001", t.CargarRangosGenerados(cliente).Rows(0)("RANGO1"))
         Assert.Equal(New Decimal() {2, 3, 99, 6}, New Decimal() {Stock(20, 1), Stock(20, 2), Stock(10, 1), Stock(10, 2)})
-        Assert.Equal(2L, Valor("SELECT COUNT(*) FROM AUDITORIA"))
+        Assert.Equal(2L, CLng(Valor("SELECT COUNT(*) FROM AUDITORIA")))
     End Sub
 
     ''' <summary>A card range whose count differs, a device or a SIM card not free: nothing is kept.</summary>
@@ -68,12 +68,12 @@ Public Class GrabarTests
         Assert.Equal(0L, t.Insertar(1, 2, 5, "1", "15/12/2026", 1, "1", "1", 1, 7, Lineas({10, "12", "5.000", "5.000", 1, "ARROZ"}), "PC1",
                                     rango, Equipos({1, 30, "ESN-A"}), Simcards({1, 40, "0981000001"}), "1", "0", False, ""))
 
-        Assert.Equal(0L, Valor("SELECT COUNT(*) FROM TRANFERENCIA") + Valor("SELECT COUNT(*) FROM TRANSFERENCIASDETALLE") +
+        Assert.Equal(0L, CLng(Valor("SELECT COUNT(*) FROM TRANFERENCIA") + Valor("SELECT COUNT(*) FROM TRANSFERENCIASDETALLE") +
                         Valor("SELECT COUNT(*) FROM TRANSFERENCIASUBDETALLE") + Valor("SELECT COUNT(*) FROM TRANSFERENCIASDETALLERANGOS") +
                         Valor("SELECT COUNT(*) FROM AUDITORIA") + Valor("SELECT COUNT(*) FROM TPYSTOCK WHERE CODSUCURSAL <> 1") +
-                        Valor("SELECT COUNT(*) FROM EQUIPOSSTOCK WHERE CODSUCURSAL <> 1"))
+                        Valor("SELECT COUNT(*) FROM EQUIPOSSTOCK WHERE CODSUCURSAL <> 1")))
         Assert.Equal(100D, Stock(10, 1))
-        Assert.Equal(0D, Valor("SELECT ULTIMO FROM DETPC"))
+        Assert.Equal(0D, CDec(Valor("SELECT ULTIMO FROM DETPC")))
     End Sub
 
     <Fact>
@@ -95,7 +95,7 @@ Public Class GrabarTests
         ' message box then throws, since there is no display.
         Assert.ThrowsAny(Of Exception)(Function() t.Modificar(codigo, 1, 7, 1, 1, 2, 5, "120", "31/02/2026", "1", "1", "0", Lineas({10, "20", "5.000", "5.000", 1, "ARROZ"})))
 
-        Assert.Equal(4L, Valor("SELECT COUNT(*) FROM TRANSFERENCIASDETALLE"))
+        Assert.Equal(4L, CLng(Valor("SELECT COUNT(*) FROM TRANSFERENCIASDETALLE")))
         Assert.Equal(New Decimal() {88, 17}, New Decimal() {Stock(10, 1), Stock(10, 2)})
     End Sub
 
@@ -125,8 +125,8 @@ Public Class GrabarTests
         Assert.Equal(New Decimal() {80, 25, 2, 3}, New Decimal() {Stock(10, 1), Stock(10, 2), Stock(20, 1), Stock(20, 2)})
         Assert.Equal(New Object() {1D, DBNull.Value}, Tabla("SELECT CODSUCURSAL, CODTRANSFERENCIA FROM EQUIPOSSTOCK WHERE CODEQUIPO = 1").Rows(0).ItemArray)
         Assert.Equal(New Object() {2D, CDec(codigo)}, Tabla("SELECT CODSUCURSAL, CODTRANSFERENCIA FROM EQUIPOSSTOCK WHERE CODEQUIPO = 2").Rows(0).ItemArray)
-        Assert.Equal(3L, Valor("SELECT COUNT(*) FROM TPYSTOCK WHERE CODSUCURSAL = 2 AND CODTRANSFERENCIA = " & codigo))
-        Assert.Equal(5L, Valor("SELECT COUNT(*) FROM TRANSFERENCIASUBDETALLE WHERE CODTRANSFERENCIA = " & codigo))
+        Assert.Equal(3L, CLng(Valor("SELECT COUNT(*) FROM TPYSTOCK WHERE CODSUCURSAL = 2 AND CODTRANSFERENCIA = " & codigo)))
+        Assert.Equal(5L, CLng(Valor("SELECT COUNT(*) FROM TRANSFERENCIASUBDETALLE WHERE CODTRANSFERENCIA = " & codigo)))
         Assert.Equal(New Object() {"1001", "1003", 3D}, Tabla("SELECT RANGO1, RANGO2, CANTIDAD FROM TRANSFERENCIASDETALLERANGOS").Rows.Cast(Of DataRow).Single().ItemArray)
         Assert.Equal(New Object() {"OTRA", 1D}, Tabla("SELECT T.REFERENCIA, A.MODIFICO FROM TRANFERENCIA T, AUDITORIA A WHERE A.INSERTO = 0").Rows(0).ItemArray)
     End Sub
@@ -138,9 +138,9 @@ Public Class GrabarTests
         Assert.False(ModificarOtro(codigo, "500", 1))
 
         Assert.Equal(New Decimal() {88, 17}, New Decimal() {Stock(10, 1), Stock(10, 2)})
-        Assert.Equal(12D, Valor("SELECT CANTIDADTRANFERENCIA FROM TRANSFERENCIASDETALLE WHERE CODPRODUCTO = 10"))
-        Assert.Equal(5L, Valor("SELECT COUNT(*) FROM TRANSFERENCIASUBDETALLE"))
-        Assert.Equal(1L, Valor("SELECT COUNT(*) FROM AUDITORIA"))
+        Assert.Equal(12D, CDec(Valor("SELECT CANTIDADTRANFERENCIA FROM TRANSFERENCIASDETALLE WHERE CODPRODUCTO = 10")))
+        Assert.Equal(5L, CLng(Valor("SELECT COUNT(*) FROM TRANSFERENCIASUBDETALLE")))
+        Assert.Equal(1L, CLng(Valor("SELECT COUNT(*) FROM AUDITORIA")))
     End Sub
 
     <Fact>
@@ -152,10 +152,10 @@ Public Class GrabarTests
                              5, 1, "120", 1, "1", "1", "15/12/2026", "2.000.000", 7, 2))
 
         Assert.Equal(New Decimal() {100, 5, 5, 0, 0, 0}, New Decimal() {Stock(10, 1), Stock(10, 2), Stock(20, 1), Stock(20, 2), Stock(30, 1), Stock(30, 2)})
-        Assert.Equal(0L, Valor("SELECT COUNT(*) FROM TPYSTOCK WHERE CODSUCURSAL <> 1 OR CODTRANSFERENCIA IS NOT NULL") +
+        Assert.Equal(0L, CLng(Valor("SELECT COUNT(*) FROM TPYSTOCK WHERE CODSUCURSAL <> 1 OR CODTRANSFERENCIA IS NOT NULL") +
                         Valor("SELECT COUNT(*) FROM EQUIPOSSTOCK WHERE CODSUCURSAL <> 1 OR CODTRANSFERENCIA IS NOT NULL") +
-                        Valor("SELECT COUNT(*) FROM SIMCCARDSTOCK WHERE CODSUCURSAL <> 1 OR CODTRANSFERENCIA IS NOT NULL"))
-        Assert.Equal(1D, Valor("SELECT ESTADO FROM TRANFERENCIA"))
+                        Valor("SELECT COUNT(*) FROM SIMCCARDSTOCK WHERE CODSUCURSAL <> 1 OR CODTRANSFERENCIA IS NOT NULL")))
+        Assert.Equal(1D, CDec(Valor("SELECT ESTADO FROM TRANFERENCIA")))
         Assert.Equal("ANULACIÓN DE TRANSFERENCIA DEL NUMERO : 120", Valor("SELECT DESCRIPCION FROM AUDITORIA WHERE ANULO = 1"))
     End Sub
 
@@ -165,6 +165,6 @@ Public Class GrabarTests
 
         Assert.True(t.Deshabilitar_Reimpresion(codigo, 1, 5, 1, 7))
 
-        Assert.Equal(1D, Valor("SELECT ESTADO FROM TRANFERENCIA"))
+        Assert.Equal(1D, CDec(Valor("SELECT ESTADO FROM TRANFERENCIA")))
     End Sub
 End Class
