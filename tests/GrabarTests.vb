@@ -80,11 +80,12 @@ Public Class GrabarTests
     Sub Modificar_revierte_las_lineas_viejas_y_mueve_las_nuevas()
         Dim codigo As Long = InsertarCompleta()
 
-        Assert.True(t.Modificar(codigo, 1, 7, 1, 1, 2, 5, "120", "16/12/2026", "1", "1", "100.000", Lineas({10, "20", "5.000", "4.500,50", 1, "ARROZ"})))
+        ' Now to branch 3, which has no stock row yet: one is created there.
+        Assert.True(t.Modificar(codigo, 1, 7, 1, 1, 3, 5, "120", "16/12/2026", "1", "1", "100.000", Lineas({10, "20", "5.000", "4.500,50", 1, "ARROZ"})))
 
         Assert.Equal(New Object() {10D, 20D, 5000D, 4500.5D}, Tabla("SELECT CODPRODUCTO, CANTIDADTRANFERENCIA, COSTOULTIMO, COSTOPROMEDIO FROM TRANSFERENCIASDETALLE").Rows.Cast(Of DataRow).Single().ItemArray)
         Assert.Equal("16/12/2026", Valor("SELECT CONVERT(VARCHAR(10), FECHATRANSFERENCIA, 103) FROM TRANFERENCIA"))
-        Assert.Equal(New Decimal() {80, 25, 5, 0, 0, 0}, New Decimal() {Stock(10, 1), Stock(10, 2), Stock(20, 1), Stock(20, 2), Stock(30, 1), Stock(30, 2)})
+        Assert.Equal(New Decimal() {80, 5, 20, 5, 0, 0, 0}, New Decimal() {Stock(10, 1), Stock(10, 2), Stock(10, 3), Stock(20, 1), Stock(20, 2), Stock(30, 1), Stock(30, 2)})
     End Sub
 
     <Fact>

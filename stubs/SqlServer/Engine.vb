@@ -263,8 +263,6 @@ Public Class Session
             cursors.Remove(id.Name.Value)
         ElseIf TypeOf st Is CreateTableStatement Then
             CreateTable(DirectCast(st, CreateTableStatement))
-        ElseIf TypeOf st Is PredicateSetStatement Then
-            ' SET NOCOUNT ON and the like change nothing here
         Else
             Throw New TSqlException("The stand-in does not run " & st.GetType().Name & ".")
         End If
@@ -372,18 +370,10 @@ Public Class Session
                 parts.Add(SqlGen.Q(idCol) & " INTEGER PRIMARY KEY AUTOINCREMENT")
                 Continue For
             End If
-            Dim s = SqlGen.Q(cd.ColumnIdentifier.Value) & " " & t.SqliteDecl()
-            For Each k As ConstraintDefinition In cd.Constraints
-                If TypeOf k Is NullableConstraintDefinition AndAlso Not DirectCast(k, NullableConstraintDefinition).Nullable Then s &= " NOT NULL"
-                If TypeOf k Is UniqueConstraintDefinition Then s &= If(DirectCast(k, UniqueConstraintDefinition).IsPrimaryKey, " PRIMARY KEY", " UNIQUE")
-            Next
-            parts.Add(s)
+            If cd.Constraints.Count > 0 OrElse cd.DefaultConstraint IsNot Nothing Then Throw New TSqlException("The stand-in does not support column constraints.")
+            parts.Add(SqlGen.Q(cd.ColumnIdentifier.Value) & " " & t.SqliteDecl())
         Next
-        For Each k As UniqueConstraintDefinition In ct.Definition.TableConstraints.OfType(Of UniqueConstraintDefinition)()
-            Dim cols = k.Columns.Select(Function(c) c.Column.MultiPartIdentifier.Identifiers.Last().Value).ToList()
-            If idCol IsNot Nothing AndAlso cols.Count = 1 AndAlso cols(0).Equals(idCol, StringComparison.OrdinalIgnoreCase) Then Continue For
-            parts.Add(If(k.IsPrimaryKey AndAlso idCol Is Nothing, "PRIMARY KEY (", "UNIQUE (") & String.Join(", ", cols.Select(Function(c) SqlGen.Q(c))) & ")")
-        Next
+        If ct.Definition.TableConstraints.Count > 0 Then Throw New TSqlException("The stand-in does not support table constraints.")
         Exec("CREATE TABLE " & SqlGen.Q(name) & " (" & String.Join(", ", parts) & ")")
         eng.TableCreated(name, idCol, idType)
     End Sub

@@ -73,14 +73,10 @@ Friend Class SqlGen
                 Return TType.Make(ColumnKind.Int)
             Case SqlDataTypeOption.Decimal, SqlDataTypeOption.Numeric
                 Return New TType With {.Kind = ColumnKind.Dec, .Precision = If(p.Count > 0, p(0), 18), .Scale = If(p.Count > 1, p(1), 0)}
-            Case SqlDataTypeOption.Money, SqlDataTypeOption.SmallMoney
-                Return New TType With {.Kind = ColumnKind.Dec, .Precision = 19, .Scale = 4}
             Case SqlDataTypeOption.Float, SqlDataTypeOption.Real
                 Return TType.Make(ColumnKind.Float)
             Case SqlDataTypeOption.Char, SqlDataTypeOption.VarChar, SqlDataTypeOption.NChar, SqlDataTypeOption.NVarChar
                 Return TType.Make(ColumnKind.Text, 0, If(p.Count > 0, p(0), defaultLength))
-            Case SqlDataTypeOption.Text, SqlDataTypeOption.NText
-                Return TType.Make(ColumnKind.Text)
             Case SqlDataTypeOption.DateTime, SqlDataTypeOption.SmallDateTime, SqlDataTypeOption.Date, SqlDataTypeOption.DateTime2
                 Return TType.Make(ColumnKind.DateTime)
         End Select
@@ -137,6 +133,15 @@ Friend Class SqlGen
         End If
     End Sub
 
+    ''' <summary>Text against text compares as SQL Server's default collation does: case and trailing spaces do not count.</summary>
+    Private Shared Sub TextCompare(items As List(Of Typed))
+        If Not items.Any(Function(i) IsText(i.T)) OrElse Not items.All(Function(i) i.T Is Nothing OrElse IsText(i.T)) Then Return
+        For Each i As Typed In items
+            If i.Sql <> "NULL" Then i.Sql = "rtrim(" & i.Sql & ")"
+        Next
+        items(0).Sql &= " COLLATE NOCASE"
+    End Sub
+
     Private Shared Function FirstType(types As IEnumerable(Of TType)) As TType
         Return types.FirstOrDefault(Function(t) t IsNot Nothing)
     End Function
@@ -159,7 +164,6 @@ Friend Class SqlGen
             Dim t = DirectCast(e, Literal).Value
             Return New Typed(t, New TType With {.Kind = ColumnKind.Dec, .Precision = 38, .Scale = If(t.Contains("."), t.Length - t.IndexOf("."c) - 1, 0)})
         End If
-        If TypeOf e Is RealLiteral Then Return New Typed(DirectCast(e, Literal).Value, TType.Make(ColumnKind.Float))
         If TypeOf e Is StringLiteral Then
             Dim t = DirectCast(e, Literal).Value
             Return New Typed("'" & t.Replace("'", "''") & "'", TType.Make(ColumnKind.Text, 0, t.Length))
@@ -207,17 +211,6 @@ Friend Class SqlGen
             Next
             Return CaseEnd(sb, c.ElseExpression, types)
         End If
-        If TypeOf e Is SimpleCaseExpression Then
-            Dim c = DirectCast(e, SimpleCaseExpression)
-            Dim sb As New Text.StringBuilder("CASE " & Expr(c.InputExpression).Sql)
-            Dim types As New List(Of TType)
-            For Each w As SimpleWhenClause In c.WhenClauses
-                Dim th = Expr(w.ThenExpression)
-                sb.Append(" WHEN " & Expr(w.WhenExpression).Sql & " THEN " & th.Sql)
-                types.Add(th.T)
-            Next
-            Return CaseEnd(sb, c.ElseExpression, types)
-        End If
         Throw New TSqlException("The stand-in does not support the expression " & e.GetType().Name & ".")
     End Function
 
@@ -260,7 +253,6 @@ Friend Class SqlGen
             Case BinaryExpressionType.Subtract : op = "-"
             Case BinaryExpressionType.Multiply : op = "*"
             Case BinaryExpressionType.Divide : op = "/"
-            Case BinaryExpressionType.Modulo : op = "%"
             Case Else : Throw New TSqlException("The stand-in does not support the operator " & b.BinaryExpressionType.ToString() & ".")
         End Select
         ' text and a number: SQL Server makes the text a number
@@ -288,7 +280,7 @@ Friend Class SqlGen
     Private Function FunctionSql(f As FunctionCall) As Typed
         Dim name = f.FunctionName.Value.ToUpperInvariant()
         Dim args = f.Parameters.Select(Function(p) Expr(p)).ToList()
-        Dim distinct = If(f.UniqueRowFilter = UniqueRowFilter.Distinct, "DISTINCT ", "")
+        If f.UniqueRowFilter <> UniqueRowFilter.NotSpecified Then Throw New TSqlException("The stand-in does not support DISTINCT in " & name & ".")
         Select Case name & "/" & args.Count
             Case "ISNULL/2"
                 Dim b = args(1)
@@ -300,8 +292,8 @@ Friend Class SqlGen
             Case "LEN/1" : Return New Typed("tsql_len(" & args(0).Sql & ")", TType.Make(ColumnKind.Int))
             Case "REPLICATE/2" : Return New Typed("tsql_replicate(" & args(0).Sql & ", " & args(1).Sql & ")", TType.Make(ColumnKind.Text))
             Case "MAX/1", "MIN/1", "SUM/1"
-                Return New Typed(name.ToLowerInvariant() & "(" & distinct & args(0).Sql & ")", args(0).T)
-            Case "COUNT/1" : Return New Typed("count(" & distinct & args(0).Sql & ")", TType.Make(ColumnKind.Int))
+                Return New Typed(name.ToLowerInvariant() & "(" & args(0).Sql & ")", args(0).T)
+            Case "COUNT/1" : Return New Typed("count(" & args(0).Sql & ")", TType.Make(ColumnKind.Int))
         End Select
         Throw New TSqlException("'" & f.FunctionName.Value & "' is not a recognized built-in function name (in the stand-in).")
     End Function
@@ -313,6 +305,7 @@ Friend Class SqlGen
             Dim c = DirectCast(b, BooleanComparisonExpression)
             Dim items As New List(Of Typed) From {Expr(c.FirstExpression), Expr(c.SecondExpression)}
             Coerce(items)
+            TextCompare(items)
             Dim op As String
             Select Case c.ComparisonType
                 Case BooleanComparisonType.Equals : op = "="
@@ -339,26 +332,15 @@ Friend Class SqlGen
             Dim c = DirectCast(b, BooleanTernaryExpression)
             Dim items As New List(Of Typed) From {Expr(c.FirstExpression), Expr(c.SecondExpression), Expr(c.ThirdExpression)}
             Coerce(items)
+            TextCompare(items)
             Return "(" & items(0).Sql & If(c.TernaryExpressionType = BooleanTernaryExpressionType.NotBetween, " NOT", "") & " BETWEEN " & items(1).Sql & " AND " & items(2).Sql & ")"
         End If
         If TypeOf b Is ExistsPredicate Then Return "EXISTS (" & Query(DirectCast(b, ExistsPredicate).Subquery.QueryExpression).Sql & ")"
         If TypeOf b Is InPredicate Then
             Dim c = DirectCast(b, InPredicate)
             Dim x = Expr(c.Expression)
-            Dim list As String
-            If c.Subquery IsNot Nothing Then
-                list = Query(c.Subquery.QueryExpression).Sql
-            Else
-                Dim items = New List(Of Typed) From {x}
-                items.AddRange(c.Values.Select(Function(v) Expr(v)))
-                Coerce(items)
-                list = String.Join(", ", items.Skip(1).Select(Function(i) i.Sql))
-            End If
-            Return "(" & x.Sql & If(c.NotDefined, " NOT IN (", " IN (") & list & "))"
-        End If
-        If TypeOf b Is LikePredicate Then
-            Dim c = DirectCast(b, LikePredicate)
-            Return "(" & AsText(Expr(c.FirstExpression)) & If(c.NotDefined, " NOT LIKE ", " LIKE ") & Expr(c.SecondExpression).Sql & ")"
+            If c.Subquery Is Nothing Then Throw New TSqlException("The stand-in supports IN (subquery) only.")
+            Return "(" & x.Sql & If(c.NotDefined, " NOT IN (", " IN (") & Query(c.Subquery.QueryExpression).Sql & "))"
         End If
         Throw New TSqlException("The stand-in does not support the condition " & b.GetType().Name & ".")
     End Function
@@ -380,7 +362,9 @@ Friend Class SqlGen
             Return a
         End If
         Dim qs = DirectCast(qe, QuerySpecification)
-        If qs.TopRowFilter IsNot Nothing OrElse qs.OffsetClause IsNot Nothing OrElse qs.ForClause IsNot Nothing Then Throw New TSqlException("The stand-in does not support TOP, OFFSET or FOR in a SELECT.")
+        If qs.TopRowFilter IsNot Nothing OrElse qs.UniqueRowFilter <> UniqueRowFilter.NotSpecified OrElse qs.HavingClause IsNot Nothing OrElse qs.OffsetClause IsNot Nothing OrElse qs.ForClause IsNot Nothing Then
+            Throw New TSqlException("The stand-in does not support TOP, DISTINCT, HAVING, OFFSET or FOR in a SELECT.")
+        End If
         Dim r As New QResult
         Scopes.Add(New List(Of TableSource))
         Try
@@ -417,14 +401,12 @@ Friend Class SqlGen
                 End If
             Next
             Dim sb As New Text.StringBuilder("SELECT ")
-            If qs.UniqueRowFilter = UniqueRowFilter.Distinct Then sb.Append("DISTINCT ")
             sb.Append(String.Join(", ", items)).Append(from)
             If qs.WhereClause IsNot Nothing Then sb.Append(" WHERE " & Cond(qs.WhereClause.SearchCondition))
             If qs.GroupByClause IsNot Nothing Then
                 sb.Append(" GROUP BY " & String.Join(", ", qs.GroupByClause.GroupingSpecifications.Select(
                     Function(g) Expr(DirectCast(g, ExpressionGroupingSpecification).Expression).Sql)))
             End If
-            If qs.HavingClause IsNot Nothing Then sb.Append(" HAVING " & Cond(qs.HavingClause.SearchCondition))
             sb.Append(OrderBy(qs.OrderByClause))
             r.Sql = sb.ToString()
         Finally
@@ -443,7 +425,8 @@ Friend Class SqlGen
         If TypeOf t Is QualifiedJoin Then
             Dim j = DirectCast(t, QualifiedJoin)
             Dim a = TableRef(j.FirstTableReference), b = TableRef(j.SecondTableReference)
-            Dim kind = Split("INNER JOIN|LEFT JOIN|RIGHT JOIN|FULL JOIN", "|")(CInt(j.QualifiedJoinType))
+            If j.QualifiedJoinType <> QualifiedJoinType.Inner AndAlso j.QualifiedJoinType <> QualifiedJoinType.LeftOuter Then Throw New TSqlException("The stand-in supports INNER and LEFT OUTER JOIN only.")
+            Dim kind = If(j.QualifiedJoinType = QualifiedJoinType.Inner, "INNER JOIN", "LEFT JOIN")
             Return a & " " & kind & " " & b & " ON " & Cond(j.SearchCondition)
         End If
         Dim src = Target(t)

@@ -157,8 +157,7 @@ Public Module TSqlValues
         If TypeOf v Is Long OrElse TypeOf v Is Double OrElse TypeOf v Is Decimal Then Return New Date(1900, 1, 1).AddDays(CDbl(v))
         Dim s = CStr(v).Trim()
         If s = "" Then Return New Date(1900, 1, 1)
-        Dim m = Text.RegularExpressions.Regex.Match(s, "^(\d{1,4})[/\-.](\d{1,2})[/\-.](\d{1,4})(?:[ T]+(\d{1,2}):(\d{1,2})(?::(\d{1,2})(?:\.(\d{1,7}))?)?\s*([AaPp][Mm])?)?$")
-        If Not m.Success Then m = Text.RegularExpressions.Regex.Match(s, "^(\d{4})(\d{2})(\d{2})()()()()()$")
+        Dim m = Text.RegularExpressions.Regex.Match(s, "^(\d{1,4})[/\-.](\d{1,2})[/\-.](\d{1,4})(?:[ T]+(\d{1,2}):(\d{1,2})(?::(\d{1,2})(?:\.(\d{1,7}))?)?)?$")
         If m.Success Then
             Dim a = CInt(m.Groups(1).Value), b = CInt(m.Groups(2).Value), c = CInt(m.Groups(3).Value)
             Dim y, mo, dd As Integer
@@ -167,17 +166,11 @@ Public Module TSqlValues
             Else
                 dd = a : mo = b : y = c
                 If y < 100 Then y += If(y < 50, 2000, 1900)
-                ' Not what SQL Server does: month-first text (from a client in another culture) is taken when day-first cannot be a date.
-                If mo > 12 AndAlso dd <= 12 Then
-                    Dim tmp = dd : dd = mo : mo = tmp
-                End If
             End If
             Dim h = If(m.Groups(4).Value = "", 0, CInt(m.Groups(4).Value))
             Dim mi = If(m.Groups(5).Value = "", 0, CInt(m.Groups(5).Value))
             Dim se = If(m.Groups(6).Value = "", 0, CInt(m.Groups(6).Value))
             Dim ms = If(m.Groups(7).Value = "", 0, CInt(m.Groups(7).Value.PadRight(3, "0"c).Substring(0, 3)))
-            If m.Groups(8).Value.ToUpperInvariant() = "PM" AndAlso h < 12 Then h += 12
-            If m.Groups(8).Value.ToUpperInvariant() = "AM" AndAlso h = 12 Then h = 0
             If y >= 1753 AndAlso y <= 9999 AndAlso mo >= 1 AndAlso mo <= 12 AndAlso dd >= 1 AndAlso dd <= Date.DaysInMonth(y, mo) AndAlso h < 24 AndAlso mi < 60 AndAlso se < 60 Then
                 Return New Date(y, mo, dd, h, mi, se, ms)
             End If
