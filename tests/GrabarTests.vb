@@ -100,18 +100,18 @@ Public Class GrabarTests
         Assert.Equal(New Decimal() {88, 17}, New Decimal() {Stock(10, 1), Stock(10, 2)})
     End Sub
 
-    Private Function ModificarOtro(codigo As Long, cantidadArroz As String, equipo As Integer) As Boolean
+    Private Function ModificarOtro(codigo As Long, cantidadArroz As String, equipo As Integer, Optional tarjetas As Integer = 3) As Boolean
         Dim tpy As New DataTable
         tpy.Columns.Add("CodProducto", GetType(Integer))
         tpy.Columns.Add("Cantidad", GetType(Integer))
         tpy.Columns.Add("CODTPY", GetType(Integer))
-        For c As Integer = 1 To 3
+        For c As Integer = 1 To tarjetas
             tpy.Rows.Add(20, 1, c)
         Next
         Return t.ModificarOtro(codigo, 1, 7, 1, 1, 2, 5, "120", "15/12/2026", "1", "1", "0",
-                               Lineas({10, cantidadArroz, "5.000", "4.500", 1, "ARROZ"}, {20, "3", "9.000", "9.000", 2, "TARJETA"},
+                               Lineas({10, cantidadArroz, "5.000", "4.500", 1, "ARROZ"}, {20, CStr(tarjetas), "9.000", "9.000", 2, "TARJETA"},
                                       {30, "1", "300.000", "300.000", 3, "TELEFONO"}, {40, "1", "1.000", "1.000", 4, "CHIP"}),
-                               Rangos({"1001", "1003", 20, 3}), Equipos({equipo, 30, "ESN"}), Simcards({1, 40, "0981000001"}), Rangos(), Equipos(), tpy,
+                               Rangos({"1001", "100" & tarjetas, 20, tarjetas}), Equipos({equipo, 30, "ESN"}), Simcards({1, 40, "0981000001"}), Rangos(), Equipos(), tpy,
                                999, 2, 4, 3, "OTRA")
     End Function
 
@@ -130,6 +130,23 @@ Public Class GrabarTests
         Assert.Equal(5L, CLng(Valor("SELECT COUNT(*) FROM TRANSFERENCIASUBDETALLE WHERE CODTRANSFERENCIA = " & codigo)))
         Assert.Equal(New Object() {"1001", "1003", 3D}, Tabla("SELECT RANGO1, RANGO2, CANTIDAD FROM TRANSFERENCIASDETALLERANGOS").Rows.Cast(Of DataRow).Single().ItemArray)
         Assert.Equal(New Object() {"OTRA", 1D}, Tabla("SELECT T.REFERENCIA, A.MODIFICO FROM TRANFERENCIA T, AUDITORIA A WHERE A.INSERTO = 0").Rows(0).ItemArray)
+    End Sub
+
+    ''' <summary>Fewer cards than before return the rest to the origin; more cards take them from it.</summary>
+    <Theory>
+    <InlineData(2)>
+    <InlineData(4)>
+    Sub ModificarOtro_con_otra_cantidad_de_tarjetas(tarjetas As Integer)
+        Dim codigo As Long = InsertarCompleta()
+        Ejecutar("UPDATE PRODUCTOSUCURSAL SET CANTIDAD = 4 WHERE CODPRODUCTO = 30 AND CODSUCURSAL = 1")
+
+        Assert.True(ModificarOtro(codigo, "12", 1, tarjetas))
+
+        Dim enDestino As DataTable = Tabla("SELECT NUMPTY FROM TPYSTOCK WHERE CODSUCURSAL = 2 AND CODTRANSFERENCIA = " & codigo & " ORDER BY NUMPTY")
+        Assert.Equal(Enumerable.Range(1001, tarjetas).Select(Function(n) CObj(CStr(n))), enDestino.Rows.Cast(Of DataRow).Select(Function(f) f(0)))
+        Assert.Equal(5L - tarjetas, CLng(Valor("SELECT COUNT(*) FROM TPYSTOCK WHERE CODSUCURSAL = 1 AND CODTRANSFERENCIA IS NULL")))
+        Assert.Equal(New Object() {"1001", "100" & tarjetas, CDec(tarjetas)}, Tabla("SELECT RANGO1, RANGO2, CANTIDAD FROM TRANSFERENCIASDETALLERANGOS").Rows.Cast(Of DataRow).Single().ItemArray)
+        Assert.Equal(New Decimal() {5 - tarjetas, tarjetas}, New Decimal() {Stock(20, 1), Stock(20, 2)})
     End Sub
 
     <Fact>
