@@ -209,18 +209,14 @@ Friend Class SqlGen
                 sb.Append(" WHEN " & Cond(w.WhenExpression) & " THEN " & th.Sql)
                 types.Add(th.T)
             Next
-            Return CaseEnd(sb, c.ElseExpression, types)
+            If c.ElseExpression IsNot Nothing Then
+                Dim x = Expr(c.ElseExpression)
+                sb.Append(" ELSE " & x.Sql)
+                types.Add(x.T)
+            End If
+            Return New Typed(sb.Append(" END").ToString(), FirstType(types))
         End If
         Throw New TSqlException("The stand-in does not support the expression " & e.GetType().Name & ".")
-    End Function
-
-    Private Function CaseEnd(sb As Text.StringBuilder, elseExpr As ScalarExpression, types As List(Of TType)) As Typed
-        If elseExpr IsNot Nothing Then
-            Dim x = Expr(elseExpr)
-            sb.Append(" ELSE " & x.Sql)
-            types.Add(x.T)
-        End If
-        Return New Typed(sb.Append(" END").ToString(), FirstType(types))
     End Function
 
     Private Function Column(c As ColumnReferenceExpression) As Typed

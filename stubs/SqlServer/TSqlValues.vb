@@ -194,8 +194,7 @@ Public Module TSqlValues
                     Throw
                 End Try
                 If scale = -2 Then d = Decimal.Truncate(d) Else If scale >= 0 Then d = Math.Round(d, CInt(scale), MidpointRounding.AwayFromZero)
-                If d = Decimal.Truncate(d) AndAlso Math.Abs(d) < 9.0E+18D Then Return CLng(d)
-                Return CDbl(d)
+                Return ToSqlite(d)
             End Function, True)
         c.CreateFunction(Of Object, Long, Long, Object)("tsql_str",
             Function(x, len, scale)

@@ -195,11 +195,9 @@ Public Class TdsConnection
                 tranId += 1
                 TranEnvChange(8, tranId)
             Case 7 ' commit: name, flags
-                If Not session.InTransaction Then Throw New InvalidOperationException("The COMMIT TRANSACTION request has no corresponding BEGIN TRANSACTION.")
                 session.Commit()
                 TranEnvChange(9, tranId)
             Case 8 ' rollback: name, flags; the whole transaction
-                If Not session.InTransaction Then Throw New InvalidOperationException("The ROLLBACK TRANSACTION request has no corresponding BEGIN TRANSACTION.")
                 session.Rollback()
                 TranEnvChange(10, tranId)
             Case Else
@@ -280,20 +278,6 @@ Public Class TdsConnection
                 Dim value = CType(mantissa, Decimal)
                 Dim bits = Decimal.GetBits(value)
                 Return New Decimal(bits(0), bits(1), bits(2), sign = 0, scale)
-            Case &H28, &H29, &H2A, &H2B ' DATE, TIME, DATETIME2, DATETIMEOFFSET
-                Dim scale = If(type = &H28, 0, r.ReadByte())
-                Dim n = r.ReadByte()
-                If n = 0 Then Return DBNull.Value
-                Dim b = r.ReadBytes(n)
-                Dim timeLength = If(type = &H28, 0, If(type = &H29, n, n - 3 - If(type = &H2B, 2, 0)))
-                Dim units = 0L, days = 0
-                For i = timeLength - 1 To 0 Step -1
-                    units = units * 256 + b(i)
-                Next
-                If type <> &H29 Then days = b(timeLength) + b(timeLength + 1) * 256 + b(timeLength + 2) * 65536
-                Dim d = New Date(1, 1, 1).AddDays(days).AddTicks(units * CLng(10 ^ (7 - scale)))
-                If type = &H2B Then d = d.AddMinutes(BitConverter.ToInt16(b, n - 2))
-                Return d
             Case &HA7, &HAF, &HE7, &HEF, &HA5, &HAD ' VARCHAR, CHAR, NVARCHAR, NCHAR, VARBINARY, BINARY
                 Dim maxLength = r.ReadUInt16()
                 If type <> &HA5 AndAlso type <> &HAD Then r.ReadBytes(5) ' collation
