@@ -41,7 +41,9 @@ Partial Public Class Transferencias
             ' TRANFERENCIA row of this voucher type uses it. For example, if 120 is requested and
             ' 120 and 121 are taken, the transfer gets 122. An empty table makes MAX return 0, so
             ' the first code is 1. DETPC.ULTIMO for this IP, branch and voucher type is updated
-            ' only when the number assigned is at or above the suggested one.
+            ' only when the number assigned is at or above the suggested one. The maximum code is
+            ' read WITH (UPDLOCK, HOLDLOCK), so a transfer saved at the same time waits for this
+            ' commit.
             sql = "DECLARE @EXISTE INTEGER, " & vbCrLf & _
             "@CONDICION INTEGER, " & vbCrLf & _
             "@NUMEROCOMPROBANTE NUMERIC(18), " & vbCrLf & _
@@ -50,7 +52,7 @@ Partial Public Class Transferencias
             "@NUMORDEN NUMERIC(18), " & vbCrLf & _
             "@CODIGO AS NUMERIC(18) " & vbCrLf & _
             "DECLARE @CODTRANSFERENCIAS NUMERIC(18,5) " & vbCrLf & _
-            "SET @CODTRANSFERENCIAS = (SELECT ISNULL(MAX(CODTRANSFERENCIA),0) + 1 FROM TRANFERENCIA )" & vbCrLf & _
+            "SET @CODTRANSFERENCIAS = (SELECT ISNULL(MAX(CODTRANSFERENCIA),0) + 1 FROM TRANFERENCIA WITH (UPDLOCK, HOLDLOCK))" & vbCrLf & _
             "SET @CODIGO = (SELECT ISNULL(MAX(CODTRANSFERENCIA), 0) + 1 FROM TRANFERENCIA) " & vbCrLf & _
             "SET  @CONDICION = 10 " & vbCrLf & _
             "SET @SUGERIDO = @PSUGERIDO " & vbCrLf & _
@@ -267,11 +269,11 @@ Partial Public Class Transferencias
             Next
             ' Second pass, reached only when every range has passed. It writes one
             ' TRANSFERENCIASDETALLERANGOS row per range. Each CODRANGO is the current maximum plus
-            ' one, or 1 on an empty table.
+            ' one, or 1 on an empty table, read under the same kind of lock as the transfer code.
             For i As Integer = 0 To dettarjeta.Rows.Count - 1
                 sql = ""
                 sql = "DECLARE @COD NUMERIC(25) "
-                sql = sql & "SET @COD = (SELECT ISNULL(MAX(CODRANGO),0) + 1 FROM TRANSFERENCIASDETALLERANGOS) " & vbCrLf & _
+                sql = sql & "SET @COD = (SELECT ISNULL(MAX(CODRANGO),0) + 1 FROM TRANSFERENCIASDETALLERANGOS WITH (UPDLOCK, HOLDLOCK)) " & vbCrLf & _
                         " INSERT INTO TRANSFERENCIASDETALLERANGOS(CODRANGO,CODTRANSFERENCIA,CODPRODUCTO,RANGO1,RANGO2,CANTIDAD)" & vbCrLf & _
                         " VALUES(@COD," & CodTabla & ",@PCODPRODUCTO," & vbCrLf & _
                         "@PRANGO1,@PRANGO2," & vbCrLf & _
@@ -385,7 +387,7 @@ Partial Public Class Transferencias
             Try
                 ' The savepoint name matches the transaction name given to BeginTransaction.
                 myTrans.Rollback("InsertarTransferencias")
-            Catch ex2 As SqlException
+            Catch ex2 As Exception
                 ' If the rollback itself fails, the method still returns 0. The Finally block
                 ' closes the connection on every path.
                 If Not myTrans.Connection Is Nothing Then

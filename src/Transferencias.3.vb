@@ -50,7 +50,8 @@ Partial Public Class Transferencias
             ' table. The voucher number starts at the requested number and goes up until no
             ' transfer of this voucher type uses it. For example, if 120 and 121 exist, 122 is
             ' taken. DETPC.ULTIMO for this PC, company, branch and voucher type only moves forward
-            ' when the number given is at least the suggested one.
+            ' when the number given is at least the suggested one. The maximum code is read WITH
+            ' (UPDLOCK, HOLDLOCK), so a transfer saved at the same time waits for this commit.
             sql = "DECLARE @EXISTE INTEGER, " & vbCrLf & _
                   "@CONDICION INTEGER, " & vbCrLf & _
                   "@NUMEROCOMPROBANTE NUMERIC(18), " & vbCrLf & _
@@ -59,7 +60,7 @@ Partial Public Class Transferencias
                   "@NUMORDEN NUMERIC(18), " & vbCrLf & _
                   "@CODIGO AS NUMERIC(18) " & vbCrLf & _
                   "DECLARE @CODTRANSFERENCIAS NUMERIC(18,5) " & vbCrLf & _
-                  "SET @CODTRANSFERENCIAS = (SELECT ISNULL(MAX(CODTRANSFERENCIA),0) + 1 FROM TRANFERENCIA )" & vbCrLf & _
+                  "SET @CODTRANSFERENCIAS = (SELECT ISNULL(MAX(CODTRANSFERENCIA),0) + 1 FROM TRANFERENCIA WITH (UPDLOCK, HOLDLOCK))" & vbCrLf & _
                   "SET @CODIGO = (SELECT ISNULL(MAX(CODTRANSFERENCIA), 0) + 1 FROM TRANFERENCIA) " & vbCrLf & _
                   "SET  @CONDICION = 10 " & vbCrLf & _
                   "SET @SUGERIDO =  @pSugerido " & vbCrLf & _
@@ -283,8 +284,8 @@ Partial Public Class Transferencias
                 sql = ""
                 sql = "DECLARE @COD NUMERIC(25) "
                 ' CODRANGO is one more than the highest existing code, computed separately for
-                ' each row.
-                sql = sql & "SET @COD = (SELECT ISNULL(MAX(CODRANGO),0) + 1 FROM TRANSFERENCIASDETALLERANGOS) " & vbCrLf & _
+                ' each row, under the same kind of lock as the transfer code.
+                sql = sql & "SET @COD = (SELECT ISNULL(MAX(CODRANGO),0) + 1 FROM TRANSFERENCIASDETALLERANGOS WITH (UPDLOCK, HOLDLOCK)) " & vbCrLf & _
                         " INSERT INTO TRANSFERENCIASDETALLERANGOS(CODRANGO,CODTRANSFERENCIA,CODPRODUCTO,RANGO1,RANGO2,CANTIDAD)" & vbCrLf & _
                         " VALUES(@COD," & CodTransferencia & ",@pCodProducto," & vbCrLf & _
                         "@pRango1,@pRango2," & vbCrLf & _
@@ -406,7 +407,7 @@ Partial Public Class Transferencias
                 ' The rollback undoes the header, lines, stock changes and moves. If the rollback
                 ' itself fails, the method still returns 0.
                 myTrans.Rollback("InsertarTransferencias")
-            Catch ex2 As SqlException
+            Catch ex2 As Exception
                 If Not myTrans.Connection Is Nothing Then
 
                     Return 0

@@ -170,10 +170,10 @@ Partial Public Class Transferencias
             Return True
         Catch ex As Exception
             Try
-                ' If Rollback raises a SqlException while the transaction still has a connection,
+                ' If Rollback raises an exception while the transaction still has a connection,
                 ' the method returns False without showing the error.
                 myTrans.Rollback("ModificarTransferencias")
-            Catch ex2 As SqlException
+            Catch ex2 As Exception
                 If Not myTrans.Connection Is Nothing Then
                     Return False
                 End If
@@ -205,7 +205,7 @@ Partial Public Class Transferencias
     ''' </summary>
     Public Function DsRecorrerCodigo(ByVal codigo_empresa As Long) As DataTable
         ' The same DataTable instance is cleared and returned on every call, so an earlier result
-        ' held by a caller changes too. Errors are swallowed, and an empty table comes back.
+        ' held by a caller changes too. An error goes on to the caller.
         dtCodigo.Rows.Clear()
         ser.Abrir(sqlc)
         sql = ""
@@ -217,6 +217,7 @@ Partial Public Class Transferencias
             da.Fill(dtCodigo)
 
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(sqlc)
 
@@ -278,8 +279,7 @@ Partial Public Class Transferencias
     Public Function drDetalle(ByVal codigo As Long) As SqlDataReader
 
         ' The connection stays open because the reader needs it. The caller must close the reader.
-        ' On failure the method returns whatever the shared reader field held before, which may be
-        ' Nothing.
+        ' On failure the error goes on to the caller after the message.
         ser.Abrir(sqlc)
         cmd.Connection = sqlc
         sql = ""
@@ -297,6 +297,7 @@ Partial Public Class Transferencias
             dr = cmd.ExecuteReader
         Catch ex As Exception
             MsgBox(ex.ToString)
+            Throw
         Finally
 
         End Try
@@ -335,7 +336,7 @@ Partial Public Class Transferencias
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-
+            ser.Cerrar(sqlc)
         End Try
 
         Return dt

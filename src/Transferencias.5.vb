@@ -89,7 +89,7 @@ Partial Public Class Transferencias
             da.Fill(dt)
 
         Catch ex As Exception
-
+            Throw
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -129,6 +129,7 @@ Partial Public Class Transferencias
         Catch ex
 
             MsgBox(ex.ToString)
+            Throw
 
         Finally
 
@@ -159,11 +160,13 @@ Partial Public Class Transferencias
             cmdex.Parameters.AddWithValue("@NUMTPYDESDE", If(NumTpyDesde, ""))
             cmdex.Parameters.AddWithValue("@NUMTPYHASTA", If(NumTpyHasta, ""))
 
-            dr = cmdex.ExecuteReader()
+            ' Closing the reader closes its own connection.
+            dr = cmdex.ExecuteReader(CommandBehavior.CloseConnection)
 
         Catch ex
-
+            ser.Cerrar(sqlconex)
             MsgBox(ex.ToString)
+            Throw
 
         Finally
 
@@ -291,7 +294,7 @@ Partial Public Class Transferencias
             Return dr
 
         Catch ex As Exception
-
+            Throw
         Finally
 
         End Try
@@ -313,7 +316,7 @@ Partial Public Class Transferencias
             Return dr2
 
         Catch ex As Exception
-
+            Throw
         Finally
 
         End Try
@@ -348,9 +351,11 @@ Partial Public Class Transferencias
             cmd1.Connection = conexion1
             cmd1.CommandText = sql
 
-            dr = cmd1.ExecuteReader()
+            ' Closing the reader closes its own connection.
+            dr = cmd1.ExecuteReader(CommandBehavior.CloseConnection)
 
         Catch ex
+            ser.Cerrar(conexion1)
             Throw New Exception(ex.ToString)
         End Try
 
@@ -383,9 +388,10 @@ Partial Public Class Transferencias
             cmd1.Parameters.AddWithValue("@FECHADESDE", If(fechadesde, ""))
             cmd1.Parameters.AddWithValue("@FECHAHASTA", If(fechaHasta, ""))
 
-            dr = cmd1.ExecuteReader()
+            dr = cmd1.ExecuteReader(CommandBehavior.CloseConnection)
 
         Catch ex
+            ser.Cerrar(conexion)
             Throw New Exception(ex.ToString)
         End Try
 

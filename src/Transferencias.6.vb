@@ -172,7 +172,7 @@ Partial Public Class Transferencias
         Catch ex As Exception
             Try
                 myTrans.Rollback("AnularTransferencia")
-            Catch exc As SqlException
+            Catch exc As Exception
                 If myTrans.Connection IsNot Nothing Then
                     Return False
                 End If

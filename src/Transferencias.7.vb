@@ -103,7 +103,8 @@ Partial Public Class Transferencias
             'Retorna el stock anterior
 
             cmd.CommandText = sql
-            cmd.ExecuteNonQuery()
+            ' A stored transfer without lines has nothing to revert.
+            If sql <> "" Then cmd.ExecuteNonQuery()
 
 
             ' Snapshot of the card subdetail, with each card's number and state, taken before the
@@ -609,6 +610,8 @@ Partial Public Class Transferencias
                     End If
 
                     '***AGREGO EL DETALLE DE RANGOS****
+                    ' The ranges are rebuilt from the cards of this line's product that carry the
+                    ' transfer; a product with none gets no range.
                     sql = ""
                     sql = " DECLARE @CODRANGO NUMERIC(25), @CODIGO NUMERIC(25), @NUMERO NUMERIC(25) " & vbCrLf & _
                             " DECLARE @INICIO NUMERIC(25), @FIN NUMERIC(25), @INICION NUMERIC(25) " & vbCrLf & _
@@ -616,7 +619,7 @@ Partial Public Class Transferencias
                             " SET @I = 0 " & vbCrLf & _
                             " DECLARE @DETALLE TABLE(INICIO NUMERIC(25), FIN NUMERIC(25), CANTIDAD NUMERIC(25)) " & vbCrLf & _
                             " DECLARE CURSOR_CABECERA CURSOR STATIC FOR " & vbCrLf & _
-                            " SELECT NUMPTY FROM TPYSTOCK WHERE CODTRANSFERENCIA =  " & cod_transferencia & " " & vbCrLf & _
+                            " SELECT NUMPTY FROM TPYSTOCK WHERE CODTRANSFERENCIA =  " & cod_transferencia & " AND CODPRODUCTO = @RANGOCODPRODUCTO " & vbCrLf & _
                             " ORDER BY CAST(NUMPTY AS NUMERIC) " & vbCrLf & _
                             " OPEN CURSOR_CABECERA " & vbCrLf & _
                             " FETCH NEXT FROM CURSOR_CABECERA INTO @NUMERO " & vbCrLf & _
@@ -647,12 +650,14 @@ Partial Public Class Transferencias
                             " END " & vbCrLf & _
                             " FETCH NEXT FROM CURSOR_CABECERA INTO @NUMERO " & vbCrLf & _
                             " END " & vbCrLf & _
-                            " INSERT INTO @DETALLE VALUES(@INICION, @FIN, @I) " & vbCrLf & _
+                            " IF @I > 0 INSERT INTO @DETALLE VALUES(@INICION, @FIN, @I) " & vbCrLf & _
                             " CLOSE CURSOR_CABECERA " & vbCrLf & _
                             " DEALLOCATE CURSOR_CABECERA " & vbCrLf & _
                             " SELECT *  FROM @DETALLE "
 
                     cmd.CommandText = sql
+                    cmd.Parameters.Clear()
+                    cmd.Parameters.AddWithValue("@RANGOCODPRODUCTO", detalles.Rows(i).Item("CODPRODUCTO"))
                     da = New SqlDataAdapter(cmd)
                     Dim dt As New DataTable
                     da.Fill(dt)
@@ -661,10 +666,10 @@ Partial Public Class Transferencias
                     ' line's product.
                     For j As Integer = 0 To dt.Rows.Count - 1
                         sql = ""
-                        ' New range keys are MAX(CODRANGO) + 1, read inside this transaction one
-                        ' row at a time.
+                        ' New range keys are MAX(CODRANGO) + 1, read under lock inside this
+                        ' transaction one row at a time.
                         sql = "DECLARE @CODIGO NUMERIC(25)  " & vbCrLf & _
-                              "SET @CODIGO = (SELECT MAX(CODRANGO) + 1 FROM TRANSFERENCIASDETALLERANGOS) " & vbCrLf & _
+                              "SET @CODIGO = (SELECT MAX(CODRANGO) + 1 FROM TRANSFERENCIASDETALLERANGOS WITH (UPDLOCK, HOLDLOCK)) " & vbCrLf & _
                               "INSERT INTO TRANSFERENCIASDETALLERANGOS " & vbCrLf & _
                               "VALUES(@CODIGO, " & cod_transferencia & ",@RANGOCODPRODUCTO, @RANGOINICIO, " & _
                               "@RANGOFIN, @RANGOCANTIDAD) "
@@ -710,8 +715,7 @@ Partial Public Class Transferencias
                 ' Chooses where a listed device must be found available: the origin when the
                 ' destination is unchanged, otherwise the stored destination. A device found there
                 ' gets a subdetail row and is moved and stamped; otherwise only the subdetail row
-                ' is written. CANTIDAD counts the devices stamped with this transfer for that
-                ' product.
+                ' is written. CANTIDAD counts every device stamped with this transfer.
                 If sucursal_anterior = sucursaldestino Then
                     sql = ""
                     sql = "DECLARE @COD NUMERIC(25) " & vbCrLf & _
@@ -733,7 +737,7 @@ Partial Public Class Transferencias
                             ",NULL,@ESNCODDSN,NULL,GETDATE())" & vbCrLf & _
                             "SET @CODIGO = @CODIGO + 1 " & vbCrLf & _
                             "END " & vbCrLf & _
-                            "SELECT @CODIGO AS CODIGO, (SELECT COUNT(*) FROM EQUIPOSSTOCK WHERE CODTRANSFERENCIA = " & cod_transferencia & " AND CODPRODUCTO = @ESNCODPRODUCTO)  AS CANTIDAD  "
+                            "SELECT @CODIGO AS CODIGO, (SELECT COUNT(*) FROM EQUIPOSSTOCK WHERE CODTRANSFERENCIA = " & cod_transferencia & ")  AS CANTIDAD  "
 
                 Else
                     sql = ""
@@ -756,7 +760,7 @@ Partial Public Class Transferencias
                             ",NULL,@ESNCODDSN,NULL,GETDATE())" & vbCrLf & _
                             "SET @CODIGO = @CODIGO + 1 " & vbCrLf & _
                             "END " & vbCrLf & _
-                            "SELECT @CODIGO AS CODIGO, (SELECT COUNT(*) FROM EQUIPOSSTOCK WHERE CODTRANSFERENCIA = " & cod_transferencia & " AND CODPRODUCTO = @ESNCODPRODUCTO)  AS CANTIDAD  "
+                            "SELECT @CODIGO AS CODIGO, (SELECT COUNT(*) FROM EQUIPOSSTOCK WHERE CODTRANSFERENCIA = " & cod_transferencia & ")  AS CANTIDAD  "
                 End If
                 cmd.CommandText = sql
                 cmd.CommandTimeout = 15000
@@ -769,7 +773,7 @@ Partial Public Class Transferencias
                 If dr.HasRows Then
                     dr.Read()
                     ' HuboTpy is overwritten for each device, so after the loop it holds the count
-                    ' for the last row's product.
+                    ' of all the devices of this transfer, whatever their product.
                     HuboTpy = dr.Item("CANTIDAD")
                     dr.Close()
                 End If
@@ -905,9 +909,9 @@ Partial Public Class Transferencias
             Try
                 ' Any exception, including the division by zero used to abort, ends here. The
                 ' rollback undoes every stock, serial and detail change. If the rollback itself
-                ' throws a SqlException, the result is still False.
+                ' throws, the result is still False.
                 myTrans.Rollback("ModificarTransferencias")
-            Catch exe As SqlException
+            Catch exe As Exception
                 If myTrans.Connection IsNot Nothing Then
                     Return False
                 End If

@@ -57,6 +57,7 @@ Partial Public Class Transferencias
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
+            ser.Cerrar(sqlc)
         End Try
         Return DT
     End Function
@@ -194,7 +195,7 @@ Partial Public Class Transferencias
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("Insertar_no_cubiertos")
-            Catch exx As SqlException
+            Catch exx As Exception
                 If Not myTrans.Connection Is Nothing Then
                     Return (0)
                 End If
@@ -223,8 +224,10 @@ Partial Public Class Transferencias
                 & " ORDER BY T.NUMTRANSFERENCIA "
             cmd.Connection = sqlc
             cmd.CommandText = sql
-            dr = cmd.ExecuteReader
+            ' Closing the reader closes its own connection.
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Catch ex As Exception
+            ser.Cerrar(sqlc)
             Throw New Exception(ex.ToString)
         End Try
         Return dr
@@ -251,7 +254,7 @@ Partial Public Class Transferencias
         Catch ex As Exception
             Try
                 myTrans.Rollback("Deshabilitar_Reimpresion")
-            Catch exx As SqlException
+            Catch exx As Exception
                 If Not myTrans.Connection Is Nothing Then
                     Return (False)
                 End If

@@ -17,10 +17,10 @@ Partial Public Class Transferencias
             dr = cmd.ExecuteReader
         Catch ex As Exception
             MsgBox(ex.ToString)
+            ' The error goes on to the caller, so no earlier reader is returned in its place.
+            Throw
         Finally
         End Try
-        ' After an error, dr is not reassigned and returns its previous value: Nothing or an
-        ' earlier reader.
         Return dr
     End Function
 End Class

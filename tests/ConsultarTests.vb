@@ -25,7 +25,10 @@ Public Class ConsultarTests
                  "INSERT INTO TRANFERENCIA(CODTRANSFERENCIA, CODEMPRESA, CODSUCURSAL, NUMTRANSFERENCIA) VALUES (6, 2, 1, '110')")
 
         Assert.Equal(New Decimal() {codigo, 5}, t.DsRecorrerCodigo(1).Rows.Cast(Of DataRow).Select(Function(f) CDec(f(0))).OrderBy(Function(c) c).ToArray())
+        ' ObtenerTransferencias opens a connection of its own, which closing its reader closes.
+        Dim abiertas As Integer = ConexionesAbiertas()
         Assert.Equal(New Object() {"125", "130"}, Filas(t.ObtenerTransferencias(" AND T.CODSUCURSAL = 1", 1)).Rows.Cast(Of DataRow).Select(Function(f) f("NUMTRANSFERENCIA")).ToArray())
+        Assert.Equal(abiertas, ConexionesAbiertas())
 
         Dim cabecera As DataRow = t.DsRecorrerDescripcion(codigo, 1).Rows(0)
         Assert.Equal(New Object() {"15/12/2026", "130", "CENTRAL", "NORTE", "GUARANIES", "TRANSFERENCIA", "ADMIN", "", "", 0D, "REF"},
@@ -72,8 +75,10 @@ Public Class ConsultarTests
         Dim codigo As Long = InsertarCompleta()
         Ejecutar("UPDATE TPYSTOCK SET ESTADO = 1 WHERE NUMPTY = '1001'" & vbCrLf & "UPDATE EQUIPOSSTOCK SET ESTADO = 1")
 
+        Dim abiertas As Integer = ConexionesAbiertas()
         Assert.Equal(New Object() {2L, 3L}, t.VerificarDisponibilidadParaEliminar(20, codigo, 0).Rows.Cast(Of DataRow).Select(Function(f) f("CANTIDAD")).ToArray())
         Assert.Equal(New Object() {0L, 1L}, t.VerificarDisponibilidadParaEliminar(30, codigo, 1).Rows.Cast(Of DataRow).Select(Function(f) f("CANTIDAD")).ToArray())
+        Assert.Equal(abiertas, ConexionesAbiertas())
     End Sub
 
     <Fact>
@@ -92,6 +97,14 @@ Public Class ConsultarTests
         Dim vencimientos As DataTable = Filas(t.Producto_Sucursal_Vencimientos(10, 1))
         Assert.Equal(New Object() {"15/01/2027", "L1", 60D}, New Object() {vencimientos.Rows(0)("fechavcto"), vencimientos.Rows(0)("lote"), CDec(vencimientos.Rows(0)("CANTIDAD"))})
         Assert.Equal("01/03/2027", vencimientos.Rows(1)("fechavcto"))
+
+        ' A reader of the instance left open makes the next query on its connection fail: the
+        ' error reaches the caller.
+        Dim abierto As SqlDataReader = t.Producto_Sucursal(10, 1)
+        Assert.ThrowsAny(Of InvalidOperationException)(Function() t.Producto_Sucursal(10, 1))
+        Assert.ThrowsAny(Of InvalidOperationException)(Function() t.Productos_Datos(10, 1, 1))
+        abierto = t.Producto_Sucursal_Vencimientos(10, 1)
+        Assert.ThrowsAny(Of InvalidOperationException)(Function() t.Producto_Sucursal_Vencimientos(10, 1))
     End Sub
 
     <Fact>
@@ -100,7 +113,9 @@ Public Class ConsultarTests
 
         Assert.Equal(New Object() {"1001", "1004"}, Filas(t.CargarTarjetas(20, "1001", "1004", 1, 0)).Rows.Cast(Of DataRow).Select(Function(f) f("NUMTPY")).OrderBy(Function(n) n).ToArray())
         Assert.Equal(2L, CLng(Filas(t.CargarTarjetas(20, "1001", "1004", 1, 1)).Rows(0)("CANTIDAD")))
+        Dim abiertas As Integer = ConexionesAbiertas()
         Assert.Equal(3L, CLng(Filas(t.CargarTarjetasValidadas(20, "1001", "1005", 1)).Rows(0)("CANTIDAD")))
+        Assert.Equal(abiertas, ConexionesAbiertas())
     End Sub
 
     <Fact>
@@ -118,6 +133,7 @@ Public Class ConsultarTests
                  "INSERT INTO TRANSFERENCIASDETALLE(CODTRANSFERENCIA, CODPRODUCTO, CANTIDADTRANFERENCIA, COSTOPROMEDIO, COSTOULTIMO) VALUES (9, 999, 8000, 1, 1)" & vbCrLf &
                  "INSERT INTO TRANSFERENCIASDETALLE(CODTRANSFERENCIA, CODPRODUCTO, CANTIDADTRANFERENCIA, COSTOPROMEDIO, COSTOULTIMO) VALUES (8, 999, 100, 1, 1)")
 
+        Dim abiertas As Integer = ConexionesAbiertas()
         Dim giro As DataRow = Filas(t.ObtenerGiros(11, "", 2)).Rows.Cast(Of DataRow).Single()
         Assert.Equal(New Object() {80000D, 8000D}, New Object() {CDec(giro("CANTIDADTOTAL")), CDec(giro("CANTIDAD"))})
 
@@ -127,6 +143,9 @@ Public Class ConsultarTests
         Dim giros As DataTable = Filas(t.RecuperarGiros(1, 1, "01/12/2026", "31/12/2026", 5))
         Assert.Equal(New Object() {9D, "9", 8000D}, New Object() {giros.Rows(0)("CODTRANSFERENCIAS"), giros.Rows(0)("NUMTRANSFERENCIA"), CDec(giros.Rows(0)("CANTIDAD"))})
         Assert.Equal(1, giros.Rows.Count)
+
+        ' Closing each reader closes the connection of its own that it was read on.
+        Assert.Equal(abiertas, ConexionesAbiertas())
     End Sub
 
     <Fact>

@@ -150,6 +150,34 @@ Public Class GrabarTests
     End Sub
 
     <Fact>
+    Sub ModificarOtro_con_dos_productos_de_tarjetas_y_de_equipos()
+        Ejecutar("INSERT INTO PRODUCTOS(CODPRODUCTO, CODEMPRESA, DESPRODUCTO, CODIGOBARRA, CODLINEA) VALUES (21, 1, 'TARJETA 2', '7840005', 2)" & vbCrLf &
+                 "INSERT INTO PRODUCTOS(CODPRODUCTO, CODEMPRESA, DESPRODUCTO, CODIGOBARRA, CODLINEA) VALUES (31, 1, 'TELEFONO 2', '7840006', 3)" & vbCrLf &
+                 "INSERT INTO PRODUCTOSUCURSAL(CODPRODUCTO, CODSUCURSAL, CANTIDAD) VALUES (21, 1, 2)" & vbCrLf &
+                 "INSERT INTO PRODUCTOSUCURSAL(CODPRODUCTO, CODSUCURSAL, CANTIDAD) VALUES (30, 1, 1)" & vbCrLf &
+                 "INSERT INTO PRODUCTOSUCURSAL(CODPRODUCTO, CODSUCURSAL, CANTIDAD) VALUES (31, 1, 1)" & vbCrLf &
+                 "INSERT INTO TPYSTOCK VALUES (6, 21, '2001', 0, 1, NULL, NULL)" & vbCrLf &
+                 "INSERT INTO TPYSTOCK VALUES (7, 21, '2002', 0, 1, NULL, NULL)" & vbCrLf &
+                 "INSERT INTO EQUIPOSSTOCK VALUES (3, 31, 'ESN-C', 0, 1, NULL, NULL)")
+        Dim detalles As DataTable = Lineas({20, "3", "9.000", "9.000", 2, "TARJETA"}, {21, "2", "9.000", "9.000", 2, "TARJETA 2"},
+                                           {30, "1", "300.000", "300.000", 3, "TELEFONO"}, {31, "1", "300.000", "300.000", 3, "TELEFONO 2"})
+        Dim tarjetas As DataTable = Rangos({"1001", "1003", 20, 3}, {"2001", "2002", 21, 2})
+        Dim codigo As Long = t.Insertar(1, 2, 5, "1", "15/12/2026", 1, "1", "1", 1, 7, detalles, "PC1", tarjetas,
+                                        Equipos({1, 30, "ESN-A"}, {3, 31, "ESN-C"}), Simcards(), "1", "0", False, "")
+        Dim tpy As DataTable = Grilla("CodProducto,Cantidad,CODTPY", {20, 1, 1}, {20, 1, 2}, {20, 1, 3}, {21, 1, 6}, {21, 1, 7})
+
+        Assert.True(t.ModificarOtro(codigo, 1, 7, 1, 1, 2, 5, "1", "15/12/2026", "1", "1", "0", detalles, tarjetas,
+                                    Equipos({1, 30, "ESN-A"}, {3, 31, "ESN-C"}), Simcards(), Rangos(), Equipos(), tpy, 999, 2, 4, 3, ""))
+
+        ' Each card product gets the range of its own cards; both devices stay at the destination.
+        Dim rangosGrabados As DataRowCollection = Tabla("SELECT CODPRODUCTO, RANGO1, RANGO2, CANTIDAD FROM TRANSFERENCIASDETALLERANGOS ORDER BY CODPRODUCTO").Rows
+        Assert.Equal(2, rangosGrabados.Count)
+        Assert.Equal(New Object() {20D, "1001", "1003", 3D}, rangosGrabados(0).ItemArray)
+        Assert.Equal(New Object() {21D, "2001", "2002", 2D}, rangosGrabados(1).ItemArray)
+        Assert.Equal(2L, CLng(Valor("SELECT COUNT(*) FROM EQUIPOSSTOCK WHERE CODSUCURSAL = 2 AND CODTRANSFERENCIA = " & codigo)))
+    End Sub
+
+    <Fact>
     Sub ModificarOtro_no_guarda_nada_si_falta_stock()
         Dim codigo As Long = InsertarCompleta()
 

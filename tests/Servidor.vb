@@ -13,14 +13,13 @@ Public Class Servidor
     Implements IDisposable
 
     Public Shared ReadOnly Raiz As String = BuscarRaiz()
+    Public Shared ReadOnly Puerto As String = New SqlConnectionStringBuilder(ConfigurationManager.ConnectionStrings("Conexion").ConnectionString).DataSource.Split(","c)(1)
     Dim proceso As Process
 
     Sub New()
-        Dim conexion As New SqlConnectionStringBuilder(ConfigurationManager.ConnectionStrings("Conexion").ConnectionString)
-        Dim puerto As String = conexion.DataSource.Split(","c)(1)
         Dim dll As String = Directory.GetFiles(Path.Combine(Raiz, "stubs", "SqlServer", "bin"), "SqlServer.dll", SearchOption.AllDirectories) _
             .OrderByDescending(Function(f) File.GetLastWriteTime(f)).First()
-        Dim inicio As New ProcessStartInfo("dotnet", """" & dll & """ " & puerto & " """ & Path.Combine(Raiz, "db", "Esquema.sql") & """")
+        Dim inicio As New ProcessStartInfo("dotnet", """" & dll & """ " & Puerto & " """ & Path.Combine(Raiz, "db", "Esquema.sql") & """")
         inicio.UseShellExecute = False
         inicio.RedirectStandardOutput = True
         proceso = Process.Start(inicio)
@@ -63,6 +62,9 @@ Public MustInherit Class Prueba
 
     Sub New(servidor As Servidor)
         Thread.CurrentThread.CurrentCulture = New CultureInfo("es-PY")
+        ' What earlier tests dropped is collected now, so the pool cannot close it during this one.
+        GC.Collect()
+        GC.WaitForPendingFinalizers()
         Dim borrar As String = ""
         For Each tabla As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(File.ReadAllText(Path.Combine(Servidor.Raiz, "db", "Esquema.sql")), "CREATE TABLE (\w+)")
             borrar &= "DELETE FROM " & tabla.Groups(1).Value & vbCrLf
@@ -112,6 +114,18 @@ Public MustInherit Class Prueba
 
     Protected Shared Function Valor(sql As String) As Object
         Return Tabla(sql).Rows(0)(0)
+    End Function
+
+    ''' <summary>
+    ''' The connections to the stand-in that are still open once the pool has closed its idle ones,
+    ''' read off the system's table of TCP sockets: one that a call leaves open stays counted.
+    ''' </summary>
+    Protected Shared Function ConexionesAbiertas() As Integer
+        SqlConnection.ClearAllPools()
+        Dim remoto As String = ":" & CInt(Servidor.Puerto).ToString("X4")
+        Return {"/proc/net/tcp", "/proc/net/tcp6"}.Where(AddressOf File.Exists).SelectMany(Function(f) File.ReadLines(f).Skip(1)) _
+            .Select(Function(l) l.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)) _
+            .Count(Function(c) c(2).EndsWith(remoto) AndAlso c(3) = "01")
     End Function
 
     Protected Shared Function Stock(producto As Integer, sucursal As Integer) As Decimal
