@@ -231,7 +231,7 @@ Partial Public Class Transferencias
     ''' Modificado: 25/08/2015
     ''' </summary>
     Public Function DsRecorrerDescripcion(ByVal codigo_de_busqueda As Long, ByVal codigo_empresa As Long) As DataTable
-        ' The same shared table is returned on each call, and errors leave it empty.
+        ' The same shared table is returned on each call; an error goes on to the caller.
         dtDescripcion.Rows.Clear()
         ser.Abrir(sqlc)
         sql = ""
@@ -265,6 +265,7 @@ Partial Public Class Transferencias
             da.Fill(dtDescripcion)
 
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(sqlc)
         End Try
