@@ -11,30 +11,28 @@ Partial Public Class Transferencias
                              DataTable, ByVal detEsn As DataTable, ByVal detSimcard As DataTable, ByVal NumeroSugerido As String, ByVal importe As String, ByVal asr As Boolean, Referencia As String) As Long
         Dim CodTabla As Long
         Dim numero As String
-        Dim auxiliar As String
         ser.Abrir(sqlc)
         ' Every command below shares this transaction. The name given here is the one Rollback
         ' uses.
         myTrans = sqlc.BeginTransaction(IsolationLevel.ReadCommitted, "InsertarTransferencias")
         cmd.Connection = sqlc
         cmd.Transaction = myTrans
-        Dim pasar As Integer
+        Dim valorAsr As Integer
         ' The ASR column is stored as 1 or 0.
         If asr = True Then
-            pasar = 1
+            valorAsr = 1
         Else
-            pasar = 0
+            valorAsr = 0
         End If
         Dim Estado As Integer
-        Dim CodigoCaja As Long
-        Dim Accion As Integer
-        ' y and x are set to 100 and 0 so that y / x always throws. The stock checks below use
-        ' this to abort the transfer.
-        Dim y As Decimal
-        y = 100
-        Dim x As Decimal
-        x = 0
-        Dim resultado As Decimal
+        Dim Contador As Long
+        ' dividendo and divisor are set to 100 and 0 so that dividendo / divisor always throws. The
+        ' stock checks below use this to abort the transfer.
+        Dim dividendo As Decimal
+        dividendo = 100
+        Dim divisor As Decimal
+        divisor = 0
+        Dim cociente As Decimal
         Try
             sql = ""
             ' The requested number is only a starting point. The loop steps it up until no
@@ -78,7 +76,7 @@ Partial Public Class Transferencias
             "VALUES (@CODTRANSFERENCIAS," & CodUsuario & ", " & CodEmpresa & ", " & vbCrLf & _
             SucursalOrigen & ", @NUMEROCOMPROBANTE, @PFECHA, " & vbCrLf & _
             SucursalDestino & ", @PCOTIZACION1, @PCOTIZACION2,GETDATE(), " & vbCrLf & _
-            "" & TipoComprobante & ", " & CodMoneda & "," & pasar & ", 0,@PREFERENCIA ) " & vbCrLf & _
+            "" & TipoComprobante & ", " & CodMoneda & "," & valorAsr & ", 0,@PREFERENCIA ) " & vbCrLf & _
             "IF @NUMEROCOMPROBANTE >= @SUGERIDO " & vbCrLf & _
             "BEGIN " & vbCrLf & _
             "UPDATE DETPC SET ULTIMO =  @NUMEROCOMPROBANTE " & vbCrLf & _
@@ -126,9 +124,6 @@ Partial Public Class Transferencias
                 costo_promedio = detalles.Rows(i)("CostoPromedio")
                 costo_promedio = costo_promedio.Replace(".", "")
                 costo_promedio = costo_promedio.Replace(",", ".")
-                auxiliar = detalles.Rows(i)("Cantidad")
-                auxiliar = auxiliar.Replace(".", "")
-                auxiliar = auxiliar.Replace(",", ".")
                 ' The quantity is taken from the origin branch and added to the destination
                 ' branch. If a branch has no PRODUCTOSUCURSAL row for the product, one is created.
                 ' At the origin that new row starts at minus the quantity, for example -5 when 5
@@ -183,7 +178,7 @@ Partial Public Class Transferencias
                 cmd.Parameters.AddWithValue("@PCANTIDADDET", If(cantidad, ""))
                 cmd.Parameters.AddWithValue("@PCOSTOPROMEDIO", If(costo_promedio, ""))
                 cmd.Parameters.AddWithValue("@PCOSTO", If(costo, ""))
-                cmd.Parameters.AddWithValue("@PAUXILIAR", If(auxiliar, ""))
+                cmd.Parameters.AddWithValue("@PAUXILIAR", If(cantidad, ""))
                 cmd.ExecuteNonQuery()
             Next
             ' First pass over the card ranges. Each range is checked, and moved when it passes,
@@ -252,19 +247,19 @@ Partial Public Class Transferencias
                 If dr.HasRows Then
                     dr.Read()
                     Estado = dr("CONLOCO")
-                    CodigoCaja = dr("CONTADOR")
+                    Contador = dr("CONTADOR")
                     dr.Close()
                 End If
                 If Estado = 1 Then
                     MsgBox("La cantidad de tpy no corresponde a la cantidad ingresada." & vbCrLf & _
                      "El rango ingresado es : " & dettarjeta.Rows(i)("DesdeCodigo") & " - " & dettarjeta.Rows(i)("HastaCodigo") & " con una cantidad total de " & dettarjeta.Rows(i)("Cantidad") & " unidades " & vbCrLf & _
-                     "La cantidad encontrada de tarjetas es de " & CodigoCaja & " unidades, por lo tanto abandonará el proceso de transferencia " & vbCrLf & _
+                     "La cantidad encontrada de tarjetas es de " & Contador & " unidades, por lo tanto abandonará el proceso de transferencia " & vbCrLf & _
                      "Verifique e intente de vuelta..", MsgBoxStyle.Critical, "Grabar")
                     ' Dividing a Decimal by zero throws DivideByZeroException. That sends control
                     ' to the Catch block, which rolls back every row written so far and returns 0.
                     ' The message box is shown first, so the user sees why before the transfer is
                     ' cancelled.
-                    resultado = y / x
+                    cociente = dividendo / divisor
                 End If
             Next
             ' Second pass, reached only when every range has passed. It writes one
@@ -330,7 +325,7 @@ Partial Public Class Transferencias
                 If Estado = 0 Then
                     MsgBox("El ESN " & detEsn.Rows(i)("ESN") & " no fue actualizado, por lo tanto abandonará el proceso de Transferencia. " & vbCrLf & _
                                 "Verifique e intente de vuelta..", MsgBoxStyle.Critical, "Grabar")
-                    resultado = y / x
+                    cociente = dividendo / divisor
                 End If
             Next
             ' SIM cards follow the same rule as devices. A card must be free at the origin, must
@@ -370,7 +365,7 @@ Partial Public Class Transferencias
                 If Estado = 0 Then
                     MsgBox("El Simcard Nº " & detSimcard.Rows(i)("NUMSIMCARD") & " no fue actualizado, por lo tanto abandonará el proceso de Transferencia. " & vbCrLf & _
                                 "Verifique e intente de vuelta..", MsgBoxStyle.Critical, "Grabar")
-                    resultado = y / x
+                    cociente = dividendo / divisor
                 End If
             Next
             ' The audit entry gets cmd, which is still bound to the open transaction. It is

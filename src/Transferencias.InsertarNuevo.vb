@@ -20,24 +20,23 @@ Partial Public Class Transferencias
         cmd.Connection = sqlc
         cmd.Transaction = myTrans
 
-        Dim Marca As Decimal = 100
-        Dim cero As Decimal = 0
+        Dim dividendo As Decimal = 100
+        Dim divisor As Decimal = 0
         Dim contador As Long
-        Dim con As Integer
+        Dim estado As Integer
         Dim CodTransferencia As Long
         Dim i As Integer
-        Dim resultado As Decimal
-        Dim cantidaddvd As String
+        Dim cociente As Decimal
         Dim numcomprobante As String
 
-        Dim estado As Integer
+        Dim valorAsr As Integer
 
         ' The asr flag goes into the ASR column as 1 or 0. The ESTADO column is always inserted as
         ' 0.
         If asr = True Then
-            estado = 1
+            valorAsr = 1
         Else
-            estado = 0
+            valorAsr = 0
         End If
 
         If codigo = "0" Or codigo = Nothing Then
@@ -86,7 +85,7 @@ Partial Public Class Transferencias
                   "VALUES (@CODTRANSFERENCIAS," & CodUsuario & ", " & CodEmpresa & ", " & vbCrLf & _
                   SucursalOrigen & ", @NUMEROCOMPROBANTE, @pFecha, " & vbCrLf & _
                   SucursalDestino & ", @pCotizacion1, @pCotizacion2,GETDATE(), " & vbCrLf & _
-                  TipoComprobante & ", " & CodMoneda & "," & estado & ", 0,@pReferencia,@pCodigo) " & vbCrLf & _
+                  TipoComprobante & ", " & CodMoneda & "," & valorAsr & ", 0,@pReferencia,@pCodigo) " & vbCrLf & _
                   "IF @NUMEROCOMPROBANTE >= @SUGERIDO " & vbCrLf & _
                   "BEGIN " & vbCrLf & _
                   "UPDATE DETPC SET ULTIMO =  @NUMEROCOMPROBANTE " & vbCrLf & _
@@ -135,9 +134,6 @@ Partial Public Class Transferencias
                 costo_promedio = detalles.Rows(i).Item("CostoPromedio")
                 costo_promedio = costo_promedio.Replace(".", "")
                 costo_promedio = costo_promedio.Replace(",", ".")
-                cantidaddvd = detalles.Rows(i).Item("Cantidad")
-                cantidaddvd = cantidaddvd.Replace(".", "")
-                cantidaddvd = cantidaddvd.Replace(",", ".")
 
                 ' Each line subtracts the quantity at the origin branch and adds it at the
                 ' destination. A branch with no PRODUCTOSUCURSAL row gets a new one. At the origin
@@ -191,7 +187,7 @@ Partial Public Class Transferencias
                 cmd.Parameters.AddWithValue("@pCostoPromedio", costo_promedio)
                 cmd.Parameters.AddWithValue("@pCosto", costo)
                 cmd.Parameters.AddWithValue("@pFecha", If(Fecha, ""))
-                cmd.Parameters.AddWithValue("@pCantidadDvd", cantidaddvd)
+                cmd.Parameters.AddWithValue("@pCantidadDvd", cantidad)
                 cmd.CommandText = sql
                 cmd.CommandTimeout = 15000
                 cmd.ExecuteNonQuery()
@@ -258,14 +254,14 @@ Partial Public Class Transferencias
                 dr = cmd.ExecuteReader
                 If dr.HasRows = True Then
                     dr.Read()
-                    con = dr.Item("CONLOCO")
+                    estado = dr.Item("CONLOCO")
                     contador = dr.Item("CONTADOR")
                     dr.Close()
                 End If
 
                 ' A mismatch aborts the whole transfer, including the header and lines already
                 ' written.
-                If con = 1 Then
+                If estado = 1 Then
                     MsgBox("La cantidad de tpy no corresponde a la cantidad ingresada." & vbCrLf & _
                            "El rango ingresado es : " & dettarjeta.Rows(i).Item("DesdeCodigo") & " - " & dettarjeta.Rows(i).Item("HastaCodigo") & " con una cantidad total de " & dettarjeta.Rows(i).Item("Cantidad") & " unidades " & vbCrLf & _
                            "La cantidad encontrada de tarjetas es de " & contador & " unidades, por lo tanto abandonará el proceso de transferencia " & vbCrLf & _
@@ -273,7 +269,7 @@ Partial Public Class Transferencias
                     ' Dividing by a zero Decimal throws DivideByZeroException. The throw jumps to
                     ' the Catch block, which rolls back the transaction. The same device is used
                     ' for handsets and SIM cards.
-                    resultado = Marca / cero
+                    cociente = dividendo / divisor
                 End If
             Next
 
@@ -330,19 +326,19 @@ Partial Public Class Transferencias
                 cmd.CommandText = sql
                 cmd.CommandTimeout = 15000
                 dr = cmd.ExecuteReader
-                ' con is reset so that an empty result counts as not moved.
-                con = 0
+                ' estado is reset so that an empty result counts as not moved.
+                estado = 0
                 If dr.HasRows = True Then
                     dr.Read()
-                    con = dr.Item("CODIGO")
+                    estado = dr.Item("CODIGO")
                     dr.Close()
                 End If
                 ' A handset that did not move aborts the transfer through the same forced
                 ' exception.
-                If con = 0 Then
+                If estado = 0 Then
                     MsgBox("El ESN " & detEsn.Rows(i).Item("ESN") & " no fue actualizado, por lo tanto abandonará el proceso de Transferencia. " & vbCrLf & _
                            "Verifique e intente de vuelta..", MsgBoxStyle.Critical, "Grabar")
-                    resultado = Marca / cero
+                    cociente = dividendo / divisor
                 End If
             Next
 
@@ -372,17 +368,17 @@ Partial Public Class Transferencias
                 cmd.CommandText = sql
                 cmd.CommandTimeout = 15000
                 dr = cmd.ExecuteReader
-                ' con is reset so that an empty result counts as not moved.
-                con = 0
+                ' estado is reset so that an empty result counts as not moved.
+                estado = 0
                 If dr.HasRows = True Then
                     dr.Read()
-                    con = dr.Item("CODIGO")
+                    estado = dr.Item("CODIGO")
                     dr.Close()
                 End If
-                If con = 0 Then
+                If estado = 0 Then
                     MsgBox("El Simcard Nº " & detSimcard.Rows(i).Item("NUMSIMCARD") & " no fue actualizado, por lo tanto abandonará el proceso de Transferencia. " & vbCrLf & _
                            "Verifique e intente de vuelta..", MsgBoxStyle.Critical, "Grabar")
-                    resultado = Marca / cero
+                    cociente = dividendo / divisor
                 End If
             Next
             ' Parameters left by the SIM batch are cleared before cmd is handed to the audit call.
