@@ -15,9 +15,6 @@ Partial Public Class Transferencias
     Public Function Modificar(ByVal cod_transferencia As Long, ByVal codigo_moneda As Long, ByVal codigo_usuario As Long, ByVal codigo_empresa As Long, ByVal sucursalorigen As Integer, ByVal sucursaldestino As Integer, ByVal codigo_comprobante As Integer, ByVal numero_transferencia As String, ByVal fecha_transferencia As String, ByVal cotizacion1 As String, ByVal cotizacion2 As String, ByVal totalcosto As String, ByVal detalles As DataTable) As Boolean
 
 
-        ' Unqualified cantidad in this method refers to this local, not the class field. The field
-        ' is used only through Me.cantidad.
-        Dim cantidad As String
         Dim dtDetalleAnterior As New DataTable("detanterior")
 
 
@@ -82,7 +79,7 @@ Partial Public Class Transferencias
             cmd.Parameters.AddWithValue("@COTIZACION2", ANumero(cotizacion2))
             For i = 0 To detalles.Rows.Count - 1
 
-                Dim codProducto As Long = CLng(detalles.Rows(i).Item("CodProducto"))
+                Dim codProducto As Long = detalles.Rows(i).Item("CodProducto")
 
                 ' The grid value must use a comma as the decimal separator. Dots are treated as
                 ' thousands separators and dropped. For example, "1.234,56" becomes "1234.56" and
@@ -116,11 +113,7 @@ Partial Public Class Transferencias
                 ' This existence check runs outside the transaction, before the batch executes. A
                 ' result of 0 queues an insert of a new stock row; any other value queues an
                 ' update.
-                existe = funcion.Validar_Tabla("CODPRODUCTO", "PRODUCTOSUCURSAL", "CODSUCURSAL", CStr(sucursalorigen) & "'" & " AND CODPRODUCTO = " & CStr(codProducto) & " ---", codigo_empresa)
-
-                cantidad = detalles.Rows(i).Item("Cantidad")
-                cantidad = cantidad.Replace(".", "")
-                cantidad = cantidad.Replace(",", ".")
+                existe = funcion.Validar_Tabla("CODPRODUCTO", "PRODUCTOSUCURSAL", "CODSUCURSAL", sucursalorigen & "'" & " AND CODPRODUCTO = " & codProducto & " ---", codigo_empresa)
 
                 If existe = 0 Then
                     ' A branch that had no stock row for the product starts it at minus the
@@ -138,7 +131,7 @@ Partial Public Class Transferencias
 
                 'sumar a la suscursal destino
                 existe = 0
-                existe = funcion.Validar_Tabla("CODPRODUCTO", "PRODUCTOSUCURSAL", "CODSUCURSAL", CStr(sucursaldestino) & "'" & " AND CODPRODUCTO = " & CStr(codProducto) & " ---", codigo_empresa)
+                existe = funcion.Validar_Tabla("CODPRODUCTO", "PRODUCTOSUCURSAL", "CODSUCURSAL", sucursaldestino & "'" & " AND CODPRODUCTO = " & codProducto & " ---", codigo_empresa)
 
                 If existe = 0 Then
                     sql = sql & " " & "INSERT INTO PRODUCTOSUCURSAL(CODPRODUCTO, CODSUCURSAL, CANTIDAD, STOCKINICIAL, ULTIMOINVENTARIO, FECGRA) " & vbCrLf & _
