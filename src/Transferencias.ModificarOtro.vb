@@ -33,7 +33,7 @@ Partial Public Class Transferencias
                                ByVal LineaEquipos As Long, _
                                ByVal Referencia As String) As Boolean
 
-        Dim cantidad_otra As String
+        Dim cantidad_anterior As String
         Dim resultado As Long
         Dim detanterior As New DataTable("detanterior")
         Dim sucursal_anterior As Long = 0
@@ -83,19 +83,19 @@ Partial Public Class Transferencias
             ' header, so the last row's value is the header's.
             For f As Integer = 0 To detanterior.Rows.Count - 1
                 sucursal_anterior = detanterior.Rows(f).Item("SUCURSALDESTINO")
-                cantidad_otra = detanterior.Rows(f).Item("CANTIDAD")
+                cantidad_anterior = detanterior.Rows(f).Item("CANTIDAD")
                 ' The quantity arrives as display text, with "." grouping and "," decimals.
                 ' Stripping the dots and then turning the comma into a dot makes it SQL numeric
                 ' text. Example: "1.234,50" becomes "1234.50". A value already written with a dot
                 ' decimal, such as "12.5", would become "125".
-                cantidad_otra = cantidad_otra.Replace(".", "")
-                cantidad_otra = cantidad_otra.Replace(",", ".")
+                cantidad_anterior = cantidad_anterior.Replace(".", "")
+                cantidad_anterior = cantidad_anterior.Replace(",", ".")
                 sql = sql & " " & "UPDATE PRODUCTOSUCURSAL SET CANTIDAD = CANTIDAD + " & _
-                      cantidad_otra & " " & vbCrLf & _
+                      cantidad_anterior & " " & vbCrLf & _
                       "WHERE CODSUCURSAL = " & detanterior.Rows(f).Item("SUCURSALORIGEN") & " AND CODPRODUCTO = " & detanterior.Rows(f).Item("CODPRODUCTO") & " " & vbCrLf
 
                 sql = sql & " " & "UPDATE PRODUCTOSUCURSAL SET CANTIDAD = CANTIDAD - " & _
-                              cantidad_otra & " " & vbCrLf & _
+                              cantidad_anterior & " " & vbCrLf & _
                               "WHERE CODSUCURSAL = " & detanterior.Rows(f).Item("SUCURSALDESTINO") & " AND CODPRODUCTO = " & detanterior.Rows(f).Item("CODPRODUCTO") & " " & vbCrLf
 
             Next
@@ -192,10 +192,6 @@ Partial Public Class Transferencias
                 costo_promedio = costo_promedio.Replace(".", "")
                 costo_promedio = costo_promedio.Replace(",", ".")
 
-                cantidad_otra = detalles.Rows(i).Item("Cantidad")
-                cantidad_otra = cantidad_otra.Replace(".", "")
-                cantidad_otra = cantidad_otra.Replace(",", ".")
-
                 sql = ""
                 sql = " DECLARE @CODPRODUCTO NUMERIC(18) " & vbCrLf & _
                       "DECLARE @CODSUCURSAL NUMERIC(18) " & vbCrLf & _
@@ -269,7 +265,7 @@ Partial Public Class Transferencias
                 cmd.Parameters.AddWithValue("@DETCANTIDAD", cantidad)
                 cmd.Parameters.AddWithValue("@DETCOSTOPROMEDIO", costo_promedio)
                 cmd.Parameters.AddWithValue("@DETCOSTO", costo)
-                cmd.Parameters.AddWithValue("@DETCANTIDADOTRA", cantidad_otra)
+                cmd.Parameters.AddWithValue("@DETCANTIDADOTRA", cantidad)
                 ' The batch ends with a single SELECT, so one row is expected. If none came back,
                 ' resultado would keep its value from the previous line.
                 dr = cmd.ExecuteReader
@@ -458,7 +454,7 @@ Partial Public Class Transferencias
                             If dr.HasRows Then
                                 dr.Read()
                                 HuboTpy += dr.Item("CONLOCO")
-                                resultado = CDec(dr.Item("CANTIDADSUB"))
+                                resultado = dr.Item("CANTIDADSUB")
                                 CantidadTarjetasSerie = dr.Item("CANTIDADTPY")
                                 dr.Close()
                             End If
@@ -486,20 +482,19 @@ Partial Public Class Transferencias
                         'Primero, borro todo el detalle de los esn si no son iguales los pendientes con enviados
                         'luego insertar el detalle con la cantidad restante
 
-                        Dim otro As New DataTable
-                        otro = dtSubdetalleTpy.Copy()
+                        Dim copiaSubdetalleTpy As DataTable = dtSubdetalleTpy.Copy()
 
                         ' Walks the subdetail snapshot taken before the delete. A card that
                         ' matches no row under this filter is sent back to the new origin with its
                         ' link cleared, but only while ESTADO is 0.
-                        For k As Integer = 0 To otro.Rows.Count - 1
+                        For k As Integer = 0 To copiaSubdetalleTpy.Rows.Count - 1
 
-                            dettarjeta.DefaultView.RowFilter = "DESDECODIGO >=  " & otro.Rows(k).Item("NUMTPY") & " AND HASTACODIGO <= " & otro.Rows(k).Item("NUMTPY")
+                            dettarjeta.DefaultView.RowFilter = "DESDECODIGO >=  " & copiaSubdetalleTpy.Rows(k).Item("NUMTPY") & " AND HASTACODIGO <= " & copiaSubdetalleTpy.Rows(k).Item("NUMTPY")
                             If dettarjeta.DefaultView.Count = 0 Then 'no existe en el detalle nuevo => no ingresado, se borra
 
                                 sql = ""
                                 sql = " UPDATE TPYSTOCK SET CODSUCURSAL = " & sucursalorigen & " , FECHAULTIMOMOV = GETDATE(), CODTRANSFERENCIA = NULL " & vbCrLf & _
-                                      " WHERE CODTPY = " & otro.Rows(k).Item("CODTPY") & " AND ESTADO = 0 "
+                                      " WHERE CODTPY = " & copiaSubdetalleTpy.Rows(k).Item("CODTPY") & " AND ESTADO = 0 "
                                 cmd.CommandText = sql
                                 cmd.CommandTimeout = 15000
                                 cmd.ExecuteNonQuery()
@@ -510,11 +505,11 @@ Partial Public Class Transferencias
 
                             ' A card whose snapshot ESTADO is 1 gets its subdetail row back, since
                             ' the delete above removed it and it is not moved.
-                            If otro.Rows(k).Item("ESTADO") = 1 Then
+                            If copiaSubdetalleTpy.Rows(k).Item("ESTADO") = 1 Then
                                 sql = ""
                                 sql = " INSERT INTO TRANSFERENCIASUBDETALLE  " & vbCrLf & _
-                                                      " VALUES(" & cod_transferencia & "," & otro.Rows(k).Item("CODPRODUCTO") & "," _
-                                                      & otro.Rows(k).Item("CODTPY") & ", NULL, NULL, GETDATE())"
+                                                      " VALUES(" & cod_transferencia & "," & copiaSubdetalleTpy.Rows(k).Item("CODPRODUCTO") & "," _
+                                                      & copiaSubdetalleTpy.Rows(k).Item("CODTPY") & ", NULL, NULL, GETDATE())"
                                 cmd.CommandText = sql
                                 cmd.CommandTimeout = 15000
                                 cmd.ExecuteNonQuery()
@@ -586,7 +581,7 @@ Partial Public Class Transferencias
                             If dr.HasRows Then
                                 dr.Read()
                                 HuboTpy = dr.Item("CONLOCO")
-                                resultado = CDec(dr.Item("CANTIDADSUB"))
+                                resultado = dr.Item("CANTIDADSUB")
                                 CantidadTarjetasSerie = dr.Item("CANTIDADTPY")
 
                                 dr.Close()
