@@ -326,12 +326,9 @@ Partial Public Class Transferencias
     ByVal condicion As String, ByVal CodEmpresa As Long) As SqlDataReader
         Dim ex As Exception
         Dim cmd1 As New SqlCommand
-        Dim tiempo As DateTime
         Dim conexion1 As New SqlConnection
 
         ser.Abrir(conexion1)
-
-        tiempo = Now
 
         Try
 
@@ -366,7 +363,6 @@ Partial Public Class Transferencias
             ByVal fechadesde As String, ByVal fechaHasta As String, ByVal TipoComprobante As Long) As SqlDataReader
         Dim ex As Exception
         Dim cmd1 As New SqlCommand
-        Dim codcomproba As Long
         Dim conexion As New SqlConnection
 
         ser.Abrir(conexion)
