@@ -1,8 +1,8 @@
 Imports System.Data.SqlClient
 
 ''' <summary>
-''' Jobs 6 to 15 of ../shared/JOBS.md: read transfers, their lines and series, products and
-''' stock; cash remittances, collection remissions and order lines not covered.
+''' Read transfers, their lines and series, products and stock; cash remittances, collection
+''' remissions and order lines not covered.
 ''' </summary>
 Public Class ConsultarTests
     Inherits Prueba

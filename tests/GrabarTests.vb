@@ -1,5 +1,5 @@
 ''' <summary>
-''' Jobs 1 to 5 of ../shared/JOBS.md: record, edit, void and close transfers.
+''' Record, edit, void and close transfers.
 ''' </summary>
 Public Class GrabarTests
     Inherits Prueba
